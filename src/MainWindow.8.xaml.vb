@@ -1,0 +1,297 @@
+Imports System.Data
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+Imports System.Windows.Input
+Imports System.Windows.Shapes
+Imports System.Threading
+Imports System.Threading.Thread
+Imports System.Timers
+Imports System.Web.Script.Serialization
+Imports System.Data.DataTable
+Imports System.IO
+
+
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+
+
+#Region "Video handling Backup"
+#Region "Comment handling backup2"
+
+    ''' <summary>
+    ''' this will load the bookmark
+    ''' </summary>
+    ''' <param name="tags">it containt 4 values from two list the first values are (obj1: what media to load, taginfo: is what type of media it is), (obj2: indicates under which product the media should show up, pLvl: can either be 1 for singleproduct and 0 for bundleproduct) </param>
+    ''' <remarks></remarks>
+    Private Sub loadComment(ByVal tags As List(Of Object))
+
+        Try
+            ' Items 1 and 3 must be DataRows. Any failure is caught and ignored, leaving the list
+            ' empty or partly filled if it happens after Clear.
+            Dim myobj As DataRow = CType(tags(1), DataRow)
+            Dim obj2 As DataRow = CType(tags(3), DataRow)
+            ' The database name is built as userID_productCode plus "BBM". The first item of each
+            ' close tag at 107 and 146 must be built the same way, so every entry names the
+            ' database it came from.
+            Dim bookMark As SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & myobj("productCode").ToString() & "BBM", Nothing)
+
+            ' Single quotes are doubled so the values stay inside their SQL string literals.
+            Dim commentQuery = "SELECT bProductID , bUserID , bFileID , bPageNum , bCommentText , " & "bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp " & "FROM productBookMark WHERE  bUserID ='" & Mydata("userID").ToString().Replace("'", "''") & "'  AND  bFileID ='" & obj2("lFileID").ToString().Replace("'", "''") & "' ; "
+            Dim commentqResult As DataTable = sql.SelectData(commentQuery, bookMark)
+            ' Cleared first so that loading again does not duplicate entries.
+            videoBookMark.Items.Clear()
+            For Each row As DataRow In commentqResult.Rows
+
+                Dim closetag = New List(Of Object)
+                closetag.Add(Mydata("userID").ToString() & "_" & myobj("productCode").ToString() & "BBM")
+                closetag.Add(row("bUploadID"))
+
+                Dim mycomment = New newComment With {
+                    .BookComment = row("bCommentText"),
+                    .BookCT = row("bTimestamp"),
+                    .BookVT = row("bPageNum"),
+                    .BookCloseTag = closetag
+                                        }
+                videoBookMark.Items.Add(mycomment)
+            Next
+        Catch ex As Exception
+            Me.Dispatcher.Invoke(Sub()
+
+                                 End Sub)
+
+        End Try
+    End Sub
+    ''' <summary>
+    ''' This button is responsible for submiting a bookmark comment
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub submitComment_Click(sender As Object, e As RoutedEventArgs) Handles submitComment.Click
+        If myPlayer.Source Is Nothing Then
+            MessageBox.Show("No Video playing or loaded.")
+        Else
+            Try
+                ' The tag must have the same four-item shape that loadComment receives, with
+                ' DataRows at 1 and 3.
+                Dim obj As List(Of Object) = CType(submitComment.Tag, List(Of Object))
+                Dim commentTS As String = commentBox.Text.ToString
+                ' Duration() gives the absolute position, and ToString writes it as
+                ' hh:mm:ss.fffffff. For example, 65.5 seconds becomes "00:01:05.5000000". The same
+                ' text is stored as both bPageNum and bTimestamp.
+                Dim vidTS As String = myPlayer.Position.Duration().ToString
+                Dim obj1 As DataRow = CType(obj(1), DataRow)
+                Dim obj2 As DataRow = CType(obj(3), DataRow)
+                Dim uploadT As String = Date.Now.ToString("u")
+                ' The upload ID is userID_ticks. Ticks count 100-nanosecond steps, so two submits
+                ' from one user only share an ID if they land in the same tick.
+                Dim uploadID As String = Mydata("userID").ToString() & "_" & Date.Now.Ticks.ToString
+
+                ' The insert is sent without the UI waiting for it. The entry is added to the list
+                ' whether or not the send succeeds.
+                Threading.Tasks.Task.Run(Sub()
+                                             sendRequestAsync("INSERT INTO productBookMark (bProductID , bUserID , bFileID , bPageNum , bCommentText, bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp ) VALUES ('" & obj1.Item("ProductCode").ToString().Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & obj2.Item("lFileID").ToString().Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' , '" & commentTS.Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & IO.Path.GetFileName(myPlayer.Source.LocalPath).Replace("'", "''") & "' , 1 , '" & uploadT.Replace("'", "''") & "' , '" & uploadID.Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' ); ", "bookmark")
+                                         End Sub)
+                ' Built in the same database-name and upload-ID form as loadComment, so new and
+                ' loaded entries carry the same tag.
+                Dim closetag = New List(Of Object)
+                closetag.Add(Mydata("userID").ToString() & "_" & obj1("productCode").ToString() & "BBM")
+                closetag.Add(uploadID)
+                Dim mycomment = New newComment With {
+                    .BookComment = commentBox.Text,
+                    .BookCT = uploadT,
+                    .BookVT = myPlayer.Position.Duration().ToString,
+                    .BookCloseTag = closetag
+                }
+                videoBookMark.Items.Add(mycomment)
+                commentBox.Clear()
+                If Not myPlayer.Source Is Nothing Then
+                    myPlayer.Play()
+                End If
+            Catch ex As Exception
+                Me.Dispatcher.Invoke(Sub()
+
+                                     End Sub)
+            End Try
+
+            ' This runs after the Try, so the panel closes and the pause button shows even when
+            ' the submit failed.
+            commentContainer.Visibility = Visibility.Hidden
+            playBtn.Visibility = Visibility.Hidden
+            pauseBtn.Visibility = Visibility.Visible
+        End If
+
+    End Sub
+    ''' <summary>
+    ''' closes the add bookmark comment container
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub cancelComment_Click(sender As Object, e As RoutedEventArgs) Handles cancelComment.Click
+        commentContainer.Visibility = Visibility.Hidden
+        If Not myPlayer.Source Is Nothing Then
+            playBtn.Visibility = Visibility.Hidden
+            pauseBtn.Visibility = Visibility.Visible
+            myPlayer.Play()
+        End If
+    End Sub
+    ''' <summary>
+    ''' opens and close the bookmark menu
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub openComment_Click(sender As Object, e As RoutedEventArgs) Handles openComment.Click
+        Dim mybtn As CheckBox = CType(sender, CheckBox)
+        ' IsChecked is a nullable Boolean. An indeterminate state counts as unchecked here and
+        ' hides the list.
+        If mybtn.IsChecked = True Then
+            videoBookMark.Visibility = Visibility.Visible
+        Else
+            videoBookMark.Visibility = Visibility.Hidden
+        End If
+
+    End Sub
+    ''' <summary>
+    ''' Deletes a bookmark comment
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub deleteComment_Click(sender As Object, e As RoutedEventArgs)
+
+        ' For OKCancel, closing the dialog also returns Cancel, so only OK deletes.
+        If MessageBox.Show("Do you really want to delete it?", "", MessageBoxButton.OKCancel) = MessageBoxResult.Cancel Then
+            Exit Sub
+        Else
+            Dim myBtn As Button = CType(sender, Button)
+
+            Threading.Tasks.Task.Run(Sub()
+
+                                     End Sub)
+            ' Walks up from the button through its Grid, StackPanel and ContentPresenter to the
+            ' ListViewItem. Each cast depends on the item template keeping that nesting.
+            Dim myGrid As Grid = CType(myBtn.Parent, Grid)
+            Dim mySP As StackPanel = CType(myGrid.Parent, StackPanel)
+            Dim myCP As ContentPresenter = CType(mySP.TemplatedParent, ContentPresenter)
+            Dim myLVI As ListViewItem = CType(myCP.TemplatedParent, ListViewItem)
+            ' The row is only hidden, not removed from Items. Hidden also keeps its space in the
+            ' list.
+            myLVI.Visibility = Visibility.Hidden
+        End If
+    End Sub
+    ''' <summary>
+    ''' Allow user to skip to the timestamp when double click is done.
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub videoBookMark_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles videoBookMark.MouseDoubleClick
+        Dim myItem As ListView = CType(sender, ListView)
+        Dim myComment As newComment = CType(myItem.SelectedItem, newComment)
+        ' Needs a selected item whose BookVT is in TimeSpan text form, such as "00:01:05.5000000",
+        ' which is what TimeSpan.ToString produces at 136.
+        myPlayer.Position = TimeSpan.Parse(myComment.BookVT)
+    End Sub
+
+#End Region
+#End Region
+
+#Region "Credits and help"
+    ''' <summary>
+    ''' Toggles the slider value whenever its value is changed by dragging it : The slider ToolTip value will be changed
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub videoSlider_DragDelta(sender As Object, e As DragDeltaEventArgs)
+        ' The slider value is in seconds. CInt rounds, so 125.6 shows as "00:02:06".
+        t.ToolTip.Content = New TimeSpan(0, 0, 0, CInt(videoSlider.Value)).ToString()
+    End Sub
+    Private Sub Hyperlink_Click_1(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    Private Sub collectFeedback_Click(sender As Object, e As RoutedEventArgs)
+        MessageBox.Show("Collecting feedback")
+    End Sub
+
+    Private Sub Hyperlink_Click_2(sender As Object, e As RoutedEventArgs)
+    End Sub
+#End Region
+
+
+#Region "Button handlers- delink for clarity"
+    Private Sub linkAppSettings_Click(sender As Object, e As RoutedEventArgs)
+        Dim mysetting As New AppDefaults
+        mysetting.ShowDialog()
+    End Sub
+    Private Sub btn_reloadpaidproduct_Click(sender As Object, e As RoutedEventArgs)
+
+        ' sender is an Object, so IsEnabled is set late-bound. The button stays disabled until
+        ' listPaidProducts returns.
+        sender.IsEnabled = False
+        myPurchases.Tag = Nothing
+        Dim obj As New Dictionary(Of String, Object)
+        obj("3") = myPurchases
+        listPaidProducts(obj)
+        sender.IsEnabled = True
+
+    End Sub
+
+    Private Sub btn_reloadbackupproduct_Click(sender As Object, e As RoutedEventArgs)
+
+        sender.IsEnabled = False
+        myBackups.Tag = Nothing
+        Dim obj As New Dictionary(Of String, Object)
+        obj("2") = myBackups
+        listPaidProducts(obj)
+
+        sender.IsEnabled = True
+
+    End Sub
+    Private Sub demoModeSwitch_Click(sender As Object, e As RoutedEventArgs)
+
+        If sender.IsChecked Then
+            myDemoProducts.Visibility = Visibility.Visible
+        Else
+            myDemoProducts.Visibility = Visibility.Hidden
+        End If
+
+    End Sub
+    Private Sub reload_fxloadDemoProducts(sender As Object, e As RoutedEventArgs)
+        sender.IsEnabled = False
+        Dim objlvl As New Dictionary(Of String, Object)
+        ' Int converts the tag text to a number. A tag other than "1" or "0" adds no key, so the
+        ' lookup at 298 throws KeyNotFoundException.
+        If Int(sender.Tag.ToString) = 1 Then
+            objlvl("1") = myDemoProducts
+            btn_loadDemoProducts.Visibility = Visibility.Hidden
+            btn_reloadDemoProduct.Visibility = Visibility.Visible
+        ElseIf Int(sender.Tag.ToString) = 0 Then
+            objlvl("0") = myFreeProducts
+            btn_loadFreeProducts.Visibility = Visibility.Hidden
+            btn_reloadFreeProduct.Visibility = Visibility.Visible
+        End If
+        ' The dictionary key is the tag text itself, so this finds the panel chosen above.
+        objlvl(sender.Tag.ToString).Tag = Nothing
+        fxloadDemoProducts(sender, e)
+        sender.IsEnabled = True
+    End Sub
+
+    Private Sub f10Btn_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If myPlayer.Source Is Nothing Then
+                Exit Sub
+            ElseIf myPlayer.Position.TotalSeconds > 10 Then
+                videoSlider.Value -= 10
+                myPlayer.Position = TimeSpan.FromSeconds(myPlayer.Position.TotalSeconds - 10)
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+    Private Sub fb0Btn_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If myPlayer.Source Is Nothing Then
+                Exit Sub
+
+            ElseIf myPlayer.Position.TotalSeconds + 10 < myPlayer.NaturalDuration.TimeSpan.TotalSeconds Then
+                videoSlider.Value += 10
+                myPlayer.Position = TimeSpan.FromSeconds(myPlayer.Position.TotalSeconds + 10)
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,237 @@
+Imports System.Windows.Threading
+Imports System.Windows.Controls
+Imports System.Windows.Media.Imaging
+Imports System.Windows.Forms
+
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+
+
+    '----------WINDOW RESIZE PROPERTIES-------------------
+    Private timer As DispatcherTimer = New DispatcherTimer()
+    ''' <summary>
+    ''' Each DispatcherTimer binds to the dispatcher of the thread that builds the window, so its
+    ''' Tick runs on the UI thread. None of them is started here.
+    ''' </summary>
+    Private timerpage As DispatcherTimer = New DispatcherTimer()
+    ''' <summary>
+    ''' This timer is Shared, so every MainWindow uses one ticker. It binds to the dispatcher of the
+    ''' thread that first touches the class.
+    ''' </summary>
+    Private Shared deductTicker As DispatcherTimer = New DispatcherTimer()
+    Private sliderTimer As DispatcherTimer = New DispatcherTimer
+    Private timerSlider As DispatcherTimer = New DispatcherTimer
+    ''' <summary>
+    ''' Nothing until a caller assigns it, because the constructor leaves it unset.
+    ''' </summary>
+    Public Property Mydata As Dictionary(Of String, Object)
+    ''' <summary>
+    ''' This flag is Shared, so a player opened from any window is seen by all of them. It is typed
+    ''' as Object, so it starts as a boxed False.
+    ''' </summary>
+    Public Shared playerIsOpen As Object = False
+    '----------WINDOW RESIZE PROPERTIES-------------------
+    Dim slideCount As Integer = 0
+    ''' <summary>
+    ''' A Windows Forms tray icon appears only once Visible is set. It stays in the tray until it is
+    ''' hidden or disposed.
+    ''' </summary>
+    Dim notifyIcon1 As New NotifyIcon
+    Dim newdoc As New DocViewer
+
+    Dim sql As New sqlite
+
+    ' Global Declararions
+    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData).ToString() & "\" & myClasses.folPath & "\"
+
+    Private ImagPlay As BitmapImage
+    Private ImagFolderBlue As BitmapImage
+    Private ImagFolderOrange As BitmapImage
+    Private ImagFolderUnAvailale As BitmapImage
+    Private ImagBook As BitmapImage
+    Private ImagBookShelf As BitmapImage
+    Private ImagClass As BitmapImage
+    Private ImagFileVideo As BitmapImage
+    Private ImagFiles As BitmapImage
+    Private ImagFilesUnAvailable As BitmapImage
+    Private ImagFileVideoNew As BitmapImage
+    Private ImagFilesNew As BitmapImage
+    Private ImagFilesUnAvailableNew As BitmapImage
+    Private ImagAuthor As BitmapImage
+    Private ImagCloudDownload As BitmapImage
+    Private ImagDownloaded As BitmapImage
+    Private ImagFree As BitmapImage
+    Private ImagPaid As BitmapImage
+    Private imageDefaultBrand As Object
+
+    ''' <summary>
+    ''' These Object fields start as a boxed Integer 0, and later assignments may hold another type.
+    ''' </summary>
+    Dim ids As Object = 0
+    Dim qrids As Object = 0
+    Dim heights As Object = 0
+    Dim widths As Object = 0
+
+    Dim __filedata As New Dictionary(Of String, String)()
+
+    ''' <summary>
+    ''' Nothing until a document is opened.
+    ''' </summary>
+    Dim doc_ID As String = Nothing
+
+    ' global varaibles for watermark  
+    Dim isPaidUser As Integer = 0
+
+    Dim fileName As String
+
+    ''' <summary>
+    ''' This is a System.Drawing point in pixels, not a WPF point in device-independent units, so it
+    ''' cannot mix with WPF layout coordinates without conversion.
+    ''' </summary>
+    Dim mp As System.Drawing.Point = New System.Drawing.Point()
+
+    Dim sp1 As Grid = Nothing
+
+    Dim ribbon As Grid = Nothing
+
+    ''' <summary>
+    ''' This stays Nothing until bookmarks are loaded, so any reader must check for Nothing first.
+    ''' </summary>
+    Private bookmarksDT As DataTable = Nothing
+
+    Dim gtp As Integer = 0
+    Dim totalPlayedVideos As Object = 0
+
+
+    Dim dw As New sjDocumentViewer
+
+    Private eventHandled As Integer = 0
+
+    ''' <summary>
+    ''' These timing counters are Objects starting at a boxed Integer 0. Any arithmetic on them is
+    ''' late-bound.
+    ''' </summary>
+    Dim viewTime As Object = 0
+    Dim videoTime As Object = 0
+    Dim updateRountineTime As Object = 0
+    Dim totalViewTimeLecture As Object = 0
+    Dim totalViewTimeProduct As Object = 0
+    Dim currentPlayTime As Object = 0
+
+    Dim totalConsumenTimeAT As Object = 0
+
+    ''' <summary>
+    ''' This starts as True, so the first change to the seeker is treated as a real seek.
+    ''' </summary>
+    Dim videoSeekerChange As Boolean = True
+
+    Dim t As Primitives.Thumb = Nothing
+
+    Dim windowSize As Object
+
+    ''' <summary>
+    ''' Nothing here means no bounds have been saved yet to restore to.
+    ''' </summary>
+    Dim restorBounnds As Object = Nothing
+    Dim loadBookmark As Object = 0
+
+    ''' <summary>
+    ''' Every WithEvents control below is Nothing until InitializeComponent connects it, so no field
+    ''' initializer or earlier code may touch them.
+    ''' </summary>
+    Friend WithEvents mainConatianer As System.Windows.Controls.Grid
+    Friend WithEvents myvideo As System.Windows.Controls.Grid
+    Friend WithEvents brandLogo As System.Windows.Controls.Image
+    Friend WithEvents QRImage As System.Windows.Controls.Image
+    Friend WithEvents myPlayer As System.Windows.Controls.MediaElement
+    Friend WithEvents brandLogo2 As System.Windows.Controls.Image
+    Friend WithEvents openComment As System.Windows.Controls.CheckBox
+    Friend WithEvents videoBookMark As System.Windows.Controls.ListView
+    Friend WithEvents tickerNumber As System.Windows.Controls.TextBlock
+    Friend WithEvents docPlayItems As System.Windows.Controls.StackPanel
+    Friend WithEvents playBtn As System.Windows.Controls.Button
+    Friend WithEvents pauseBtn As System.Windows.Controls.Button
+    Friend WithEvents stopBtn As System.Windows.Controls.Button
+    Friend WithEvents f10Btn As System.Windows.Controls.Button
+    Friend WithEvents fb0Btn As System.Windows.Controls.Button
+    Friend WithEvents fullBtn As System.Windows.Controls.CheckBox
+    Friend WithEvents playSpeedSlider As System.Windows.Controls.Slider
+    Friend WithEvents volumeMinus As System.Windows.Controls.Button
+    Friend WithEvents volumeSlider As System.Windows.Controls.Slider
+    Friend WithEvents volumePlus As System.Windows.Controls.Button
+    Friend WithEvents commentContainer As System.Windows.Controls.Grid
+    Friend WithEvents commentBox As System.Windows.Controls.TextBox
+    Friend WithEvents submitComment As System.Windows.Controls.Button
+    Friend WithEvents cancelComment As System.Windows.Controls.Button
+    Friend WithEvents commentBtn As System.Windows.Controls.Button
+    Friend WithEvents progressBar As System.Windows.Controls.ProgressBar
+    Friend WithEvents videoSlider As System.Windows.Controls.Slider
+    Friend WithEvents currentPosition As System.Windows.Controls.Label
+    Friend WithEvents currentTime As System.Windows.Controls.Label
+    Friend WithEvents loading As System.Windows.Controls.TextBlock
+    Friend WithEvents ticker As System.Windows.Controls.Label
+    Friend WithEvents menuTop As System.Windows.Controls.DockPanel
+    Friend WithEvents showMenu As System.Windows.Controls.CheckBox
+    Friend WithEvents open_activated As System.Windows.Controls.Button
+    Friend WithEvents activateNewProducts As System.Windows.Controls.Button
+    Friend WithEvents activateFreeProducts As System.Windows.Controls.Button
+    Friend WithEvents myBrowser As System.Windows.Controls.Button
+    Friend WithEvents default_settings As System.Windows.Controls.Button
+    Friend WithEvents enc_page As System.Windows.Controls.Button
+    Friend WithEvents min_file As System.Windows.Controls.Button
+    Friend WithEvents max_file As System.Windows.Controls.Button
+    Friend WithEvents restore_file As System.Windows.Controls.Button
+    Friend WithEvents Close_file As System.Windows.Controls.Button
+    Friend WithEvents showFileName As System.Windows.Controls.TextBlock
+    Friend WithEvents bookmarks As System.Windows.Controls.Grid
+    Friend WithEvents fileNameTB As System.Windows.Controls.TextBlock
+    Friend WithEvents bookmarkList As System.Windows.Controls.ListBox
+    Friend WithEvents pageNumber As System.Windows.Controls.TextBlock
+    Friend WithEvents errmsg As System.Windows.Controls.StackPanel
+    Friend WithEvents mycontent As System.Windows.Controls.TextBlock
+    Friend WithEvents rotate_page As System.Windows.Controls.CheckBox
+    Friend WithEvents Prev_Page As System.Windows.Controls.Button
+    Friend WithEvents Next_Page As System.Windows.Controls.Button
+    Friend WithEvents goto_page_number As System.Windows.Controls.TextBox
+    Friend WithEvents total_page As System.Windows.Controls.TextBlock
+    Friend WithEvents ticker1 As System.Windows.Controls.Label
+    Friend WithEvents myMenu As System.Windows.Controls.Grid
+    Friend WithEvents myTreeViewActive As System.Windows.Controls.TreeView
+    Friend WithEvents myPurchases As System.Windows.Controls.TreeViewItem
+    Friend WithEvents activatePaidPurchase As System.Windows.Controls.Button
+    Friend WithEvents btn_reloadpaidproduct As System.Windows.Controls.Button
+    Friend WithEvents myBackups As System.Windows.Controls.TreeViewItem
+    Friend WithEvents activateBackupPurchase As System.Windows.Controls.Button
+    Friend WithEvents btn_reloadbackupproduct As System.Windows.Controls.Button
+    Friend WithEvents myDemoProducts As System.Windows.Controls.TreeViewItem
+    Friend WithEvents btn_loadDemoProducts As System.Windows.Controls.Button
+    Friend WithEvents btn_reloadDemoProduct As System.Windows.Controls.Button
+    Friend WithEvents myFreeProducts As System.Windows.Controls.TreeViewItem
+    Friend WithEvents btn_loadFreeProducts As System.Windows.Controls.Button
+    Friend WithEvents btn_reloadFreeProduct As System.Windows.Controls.Button
+    Friend WithEvents linkAppSettings As System.Windows.Documents.Hyperlink
+    Friend WithEvents collectFeedback As System.Windows.Documents.Hyperlink
+    Friend WithEvents demoModeSwitch As System.Windows.Controls.CheckBox
+    Friend WithEvents myProgressProductLoading As System.Windows.Controls.Grid
+    Friend WithEvents imageSlider As System.Windows.Controls.Grid
+    Friend WithEvents timerContainer As System.Windows.Controls.Grid
+    Friend WithEvents lectureTimeAT As System.Windows.Controls.TextBlock
+    Friend WithEvents lectureProductText As System.Windows.Controls.TextBlock
+    Friend WithEvents lectureTimeTotalText As System.Windows.Controls.TextBlock
+    Friend WithEvents lectureCurrentTimeText As System.Windows.Controls.TextBlock
+
+    Public Sub New()
+        InitializeComponent()
+        Me.WindowStyle = System.Windows.WindowStyle.None
+        ' WPF requires WindowStyle None whenever AllowsTransparency is True, and neither may
+        ' change once the window has been shown. Setting both here in the constructor keeps them
+        ' ahead of the first Show.
+        Me.AllowsTransparency = True
+        ' InitializeComponent must run first, because mainConatianer stays Nothing until the
+        ' generated connector assigns it.
+        mainConatianer.Margin = New System.Windows.Thickness(0, 10, 0, 0)
+    End Sub
+
+End Class

@@ -46,9 +46,22 @@ Partial Public Class ActiveProducts
         Try
             Dim btn = CType(sender, CheckBox)
             btn.IsEnabled = False
-            Dim rowItem As showProducts = gridActiveProducts.SelectedItem
+            Dim rowItem As showProducts = btn.DataContext
             Dim message As String = "Are you sure that you want to delete : " + "'" + rowItem.FileName + "'" + " ? "
-
+            If MessageBox.Show(message, "Remove product", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
+                Dim conn = sql.CreateConnection(Mydata("_user_id") & "ZA", Nothing)
+                Using cmd As New SQLiteCommand("DELETE FROM productUsage WHERE productUserID = @userID AND productCode = @productCode ;", conn)
+                    cmd.Parameters.AddWithValue("@userID", Mydata("_user_id").ToString())
+                    cmd.Parameters.AddWithValue("@productCode", btn.Tag.ToString())
+                    cmd.ExecuteNonQuery()
+                End Using
+                conn.Dispose()
+                gridActiveProducts.Items.Remove(rowItem)
+                reloadProducts()
+            Else
+                btn.IsChecked = False
+                btn.IsEnabled = True
+            End If
         Catch ex As Exception
             Console.WriteLine(MethodBase.GetCurrentMethod().Name.ToLower.Replace("_", " ") & " : " & ex.ToString)
         End Try
@@ -57,8 +70,21 @@ Partial Public Class ActiveProducts
     Private Sub changePath_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim btn = CType(sender, Button)
-            Dim item = CType(gridActiveProducts.SelectedItem, showProducts)
-
+            Dim item = CType(btn.DataContext, showProducts)
+            Dim dialog As New System.Windows.Forms.FolderBrowserDialog
+            dialog.SelectedPath = If(String.IsNullOrEmpty(item.folderPath), My.Settings.defaultFolderPath, item.folderPath)
+            dialog.Description = "Open folder for : " & item.FileName
+            If dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                Dim conn = sql.CreateConnection(Mydata("_user_id") & "ZA", Nothing)
+                Using cmd As New SQLiteCommand("UPDATE productUsage SET productPath = @productPath WHERE productUserID = @userID AND productCode = @productCode ;", conn)
+                    cmd.Parameters.AddWithValue("@productPath", dialog.SelectedPath)
+                    cmd.Parameters.AddWithValue("@userID", Mydata("_user_id").ToString())
+                    cmd.Parameters.AddWithValue("@productCode", item.ProdID)
+                    cmd.ExecuteNonQuery()
+                End Using
+                conn.Dispose()
+                reloadProducts()
+            End If
         Catch ex As Exception
             Console.WriteLine(MethodBase.GetCurrentMethod().Name.ToLower.Replace("_", " ") & " : " & ex.ToString)
         End Try
@@ -67,7 +93,7 @@ Partial Public Class ActiveProducts
     Private Sub reloadProducts()
         Try
             sql = New sqlite
-            Dim query = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor],[openProduct],[productUsageType],[isExpired],[isBlocked],[productExpiry],[created] FROM activeProducts WHERE productUserID = '" & Mydata("_user_id") & "' ;"
+            Dim query = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor],[openProduct],[productUsageType],[isExpired],[isBlocked],[productExpiry],[created] FROM productUsage WHERE productUserID = '" & Mydata("_user_id") & "' ;"
             Dim conn = sql.CreateConnection(Mydata("_user_id") & "ZA", Nothing)
             Dim dtitems = sql.SelectData(query, conn)
             If dtitems.Rows.Count > 0 Then
@@ -171,14 +197,14 @@ Partial Public Class ActiveProducts
                                                 Dim processedData = myClasses.jsonToDictionary(resultJson)
                                                 If processedData("code").ToString() = "200" Then
                                                     If processedData.ContainsKey("disableIt") Then
-                                                        query = " UPDATE activeProducts SET isBlocked ='0' WHERE productUserID = '" & Mydata("_user_id") & "' AND productActID ='" & tbrow("productActID").ToString() & "' ; "
+                                                        query = " UPDATE productUsage SET isBlocked ='0' WHERE productUserID = '" & Mydata("_user_id") & "' AND productActID ='" & tbrow("productActID").ToString() & "' ; "
                                                         conn = sql.CreateConnection(Mydata("_user_id").ToString() & "ZA", Nothing)
                                                         If sql.updateQuery(conn, query, True) <> 0 Then
                                                             MessageBox.Show(processedData("errormsg").ToString() & "The product has been unblocked.")
                                                         End If
                                                     End If
                                                 ElseIf processedData("code").ToString() = "301" Or processedData("code").ToString() = "101" Then
-                                                    query = " UPDATE activeProducts SET isBlocked ='1' WHERE productUserID = '" & Mydata("_user_id") & "' AND productActID ='" & tbrow("productActID").ToString() & "' ; "
+                                                    query = " UPDATE productUsage SET isBlocked ='1' WHERE productUserID = '" & Mydata("_user_id") & "' AND productActID ='" & tbrow("productActID").ToString() & "' ; "
                                                     conn = sql.CreateConnection(Mydata("_user_id").ToString() & "ZA", Nothing)
                                                     If sql.updateQuery(conn, query, True) <> 0 Then
                                                         MessageBox.Show(processedData("errormsg").ToString() & " Contact product administrator.")
@@ -427,7 +453,7 @@ Partial Public Class ActiveProducts
 
                         Dim saleItem = processedData("saleItem")
                         If processedData.ContainsKey("currentDate") Then
-                            Dim newQueryexpiry = "UPDATE activeProducts SET productExpiry = '" + SqlText(saleItem("_validity").ToString()) + "' , isBlocked = '" + SqlText(saleItem("isBlocked").ToString()) + "' , productTime = '" + SqlText(saleItem("_total_hrs").ToString()) + "' , productViews = '" + SqlText(mydataTree("_allot").ToString()) + "' , isExpired = '" & SqlText(saleItem("Expiry")) & "'  WHERE  productID ='" & SqlText(mydataTree("FId").ToString()) & "' AND productCode = '" & SqlText(mydataTree("FUid").ToString()) & "' AND productUserID = '" & SqlText(Mydata("_user_id")) & "' ; "
+                            Dim newQueryexpiry = "UPDATE productUsage SET productExpiry = '" + SqlText(saleItem("_validity").ToString()) + "' , isBlocked = '" + SqlText(saleItem("isBlocked").ToString()) + "' , productTime = '" + SqlText(saleItem("_total_hrs").ToString()) + "' , productViews = '" + SqlText(mydataTree("_allot").ToString()) + "' , isExpired = '" & SqlText(saleItem("Expiry")) & "'  WHERE  productID ='" & SqlText(mydataTree("FId").ToString()) & "' AND productCode = '" & SqlText(mydataTree("FUid").ToString()) & "' AND productUserID = '" & SqlText(Mydata("_user_id")) & "' ; "
                             Dim activeConn = sql.CreateConnection(Mydata("_user_id").ToString() + "ZA", Nothing)
                             Dim newRowresult = sql.updateQuery(activeConn, newQueryexpiry, False)
                         End If

@@ -461,14 +461,5 @@ Partial Public Class MainWindow
         myProgressProductLoading.Visibility = Windows.Visibility.Collapsed
     End Sub
 
-    ''' <summary>
-    ''' Turns a value into text for a single-quoted SQL literal. Nothing becomes an empty string,
-    ''' and each single quote is doubled, so O'Neil becomes O''Neil.
-    ''' </summary>
-    Private Shared Function SqlText(value As Object) As String
-        ' Missing JSON fields or unset values are stored as empty strings rather than NULL.
-        If value Is Nothing Then Return ""
-        Return value.ToString().Replace("'", "''")
-    End Function
 
 End Class

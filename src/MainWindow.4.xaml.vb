@@ -16,7 +16,6 @@ Imports System.Management
 Partial Public Class MainWindow
     Inherits Window
 
-    Public Property Mydata As Dictionary(Of String, Object)
 
     ''' <summary>
     ''' Doubles single quotes so a value can sit inside a '...' literal, e.g. O'Neil becomes

@@ -18,7 +18,6 @@ Imports System.Net.Http.Headers
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Public Property Mydata As Dictionary(Of String, Object)
 
     Private Sub OpenPaidFile(sender As Object, e As MouseButtonEventArgs)
         Dim thisTreenode As System.Windows.Controls.TreeViewItem = sender
@@ -266,6 +265,83 @@ Partial Public Class MainWindow
         End Try
 
 
+    End Sub
+
+    ''' <summary>
+    ''' Plays the file node that OpenPaidFile confirmed: its file row and its product row are the
+    ''' DataContexts OpenPaidFile just set. The product key is read here because the listing's
+    ''' queries leave ap_pKey out. When the video opened, the bookmark panel is joined to it.
+    ''' </summary>
+    Private Sub openVideoOfflineProducts(sender As Object, e As MouseButtonEventArgs)
+        Dim fileNode As TreeViewItem = sender
+        Dim productNode As TreeViewItem = fileNode.Parent
+        Dim fileRow As DataRow = fileNode.DataContext
+        Dim productRow As DataRow = productNode.DataContext
+
+        Dim IMData As String
+        Using Connection = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
+            Using keyCommand = Connection.CreateCommand()
+                keyCommand.CommandText = "SELECT ap_pKey FROM activeProducts WHERE ap_id = @ap_id LIMIT 1 ;"
+                keyCommand.Parameters.AddWithValue("@ap_id", productRow("ap_id"))
+                IMData = Convert.ToString(keyCommand.ExecuteScalar())
+            End Using
+        End Using
+
+        OpenPaidVideo(fileNode.Tag("__filePath"), IMData, fileRow("pf_fID").ToString, fileRow("pf_duration").ToString, productRow, fileNode)
+
+        If myPlayer.Source IsNot Nothing Then
+            ' loadComment and submitComment_Click read item 1 for productCode (the product ID names
+            ' the <userID>_<productCode>BBM file) and item 3 for lFileID.
+            Dim markTable As New DataTable("bookmark")
+            markTable.Columns.Add("productCode")
+            markTable.Columns.Add("lFileID")
+            Dim markRow As DataRow = markTable.Rows.Add(productRow("ap_pID").ToString, fileRow("pf_fID").ToString)
+            Dim tags As New List(Of Object) From {fileRow, markRow, productRow, markRow}
+            submitComment.Tag = tags
+            loadComment(tags)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A playable file node's DataContext takes a fresh productFiles row each time OpenPaidFile
+    ''' reads it: the node's duration/watched line and its "filedata" show that row.
+    ''' </summary>
+    Private Sub fileChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+        Dim fileNode As TreeViewItem = sender
+        Dim row As DataRow = e.NewValue
+        fileNode.Tag("filedata") = row
+        Dim timeLine As TextBlock = CType(CType(fileNode.Header, StackPanel).Children(1), StackPanel).Children(0)
+        timeLine.Text = "Duration :  " & " " & TimeSpan.FromSeconds(row("pf_duration")).ToString & " Watched:  " & " " & TimeSpan.FromSeconds(row("pf_watched_time")).ToString
+    End Sub
+
+    ''' <summary>
+    ''' A listed file that the product's folder lacks: the user picks the product's folder, as
+    ''' addFolderPaidProduct does, and the bundles of that type are listed again.
+    ''' </summary>
+    Private Sub AddFolder(sender As Object, e As MouseButtonEventArgs)
+        Dim fileNode As TreeViewItem = sender
+        Dim productNode As TreeViewItem = fileNode.Parent
+        Dim bundleNode As TreeViewItem = productNode.Parent
+        Dim typeNode As TreeViewItem = bundleNode.Parent
+        Dim pData As DataRow = productNode.Tag
+        Dim dialog As New Forms.FolderBrowserDialog
+        dialog.SelectedPath = pData("ap_Folder").ToString
+        dialog.Description = "Open folder for : " & pData("ap_pName").ToString
+        If dialog.ShowDialog() = Forms.DialogResult.OK Then
+            Using Connection = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
+                Using folderCommand = Connection.CreateCommand()
+                    folderCommand.CommandText = "UPDATE activeProducts SET ap_Folder = @folder WHERE ap_id = @ap_id ;"
+                    folderCommand.Parameters.AddWithValue("@folder", dialog.SelectedPath)
+                    folderCommand.Parameters.AddWithValue("@ap_id", pData("ap_id"))
+                    folderCommand.ExecuteNonQuery()
+                End Using
+            End Using
+            ' The type node is keyed by the bp_isPaid of its bundles, as the reload buttons do.
+            typeNode.Tag = Nothing
+            Dim obj As New Dictionary(Of String, Object)
+            obj(bundleNode.Tag("bp_isPaid").ToString) = typeNode
+            listPaidProducts(obj)
+        End If
     End Sub
 
 End Class

@@ -34,7 +34,7 @@ Partial Public Class MainWindow
     Private Sub activeDocs0()
         Try
             ' isExpired sorts ascending, so products with 0 are listed before expired ones with 1.
-            Dim selectQuery = "SELECT [productID],[productName],[productCode],[productActID],[openProduct],[logoPath],[productUsageType],[productUserID],[productPath],[isExpanded],[isBlocked],[isExpired],[productExpiry],[productAuthor] FROM activeProducts WHERE  productUserID = '" + EscapeSqlText(Mydata("userID")) + "' ORDER BY isExpired ASC;"
+            Dim selectQuery = "SELECT [productID],[productName],[productCode],[productActID],[openProduct],[logoPath],[productUsageType],[productUserID],[productPath],[isExpanded],[isBlocked],[isExpired],[productExpiry],[productAuthor] FROM productUsage WHERE  productUserID = '" + EscapeSqlText(Mydata("userID")) + "' ORDER BY isExpired ASC;"
             ' The connection name is the user ID plus "ZA". Opening and attaching use the same
             ' name, so all three work on the same product table.
             Dim cnn As SQLiteConnection = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
@@ -271,10 +271,9 @@ Partial Public Class MainWindow
 
             Else
 
-                ' The path is the product folder plus "<pf_fName>-<pf_fID * 3>_.sjsf", the same
-                ' times-3 ID used when listing files. For example, fName intro with ID 7 gives
-                ' intro-21_.sjsf.
-                dw.Open_xps_docs(dT.Rows(0).Item("ap_Folder") & "\" & dr("pf_fName").ToString & "-" & (dr("pf_fID") * 3).ToString & "_.sjsf", CStr(dT.Rows(0).Item("ap_pKey")), "--")
+                ' The path is the file the listing found in the product folder by the item ID in
+                ' its trailer, as the video path uses it.
+                dw.Open_xps_docs(dataGri.Tag("__filePath"), CStr(dT.Rows(0).Item("ap_pKey")), "--")
                 dataGri.IsEnabled = True
             End If
 
@@ -306,7 +305,7 @@ Partial Public Class MainWindow
                 Dim dirInfo As New DirectoryInfo(Path.Combine(localAppData, "renmeLia_PDF"))
                 ' The stored path is keyed by productID, so the tree picks it up the next time it
                 ' loads.
-                Dim dQuery As String = "UPDATE activeProducts Set productPath = '" & EscapeSqlText(fb.SelectedPath) & "'  WHERE productID='" & EscapeSqlText(dataGrid.Tag) & "'"
+                Dim dQuery As String = "UPDATE productUsage Set productPath = '" & EscapeSqlText(fb.SelectedPath) & "'  WHERE productID='" & EscapeSqlText(dataGrid.Tag) & "'"
                 Dim cnn As SQLiteConnection = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
                 Dim imp As Integer = sql.updateQuery(cnn, dQuery, True)
 

@@ -7,7 +7,6 @@ Imports System.Windows.Controls
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Public Property Mydata As Dictionary(Of String, Object)
 
     Private Sub OpenPaidVideo(fileName As String, IMData As String, file_ID As String, videoDuration As String, rowdata As DataRow, treeItem As TreeViewItem)
         Try

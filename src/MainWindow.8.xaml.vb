@@ -34,7 +34,7 @@ Partial Public Class MainWindow
             ' The database name is built as userID_productCode plus "BBM". The first item of each
             ' close tag at 107 and 146 must be built the same way, so every entry names the
             ' database it came from.
-            Dim bookMark As SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & myobj("productCode").ToString() & "BBM", Nothing)
+            Dim bookMark As System.Data.SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & myobj("productCode").ToString() & "BBM", Nothing)
 
             ' Single quotes are doubled so the values stay inside their SQL string literals.
             Dim commentQuery = "SELECT bProductID , bUserID , bFileID , bPageNum , bCommentText , " & "bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp " & "FROM productBookMark WHERE  bUserID ='" & Mydata("userID").ToString().Replace("'", "''") & "'  AND  bFileID ='" & obj2("lFileID").ToString().Replace("'", "''") & "' ; "
@@ -86,10 +86,13 @@ Partial Public Class MainWindow
                 ' from one user only share an ID if they land in the same tick.
                 Dim uploadID As String = Mydata("userID").ToString() & "_" & Date.Now.Ticks.ToString
 
+                ' The player's Source is a relative Uri and belongs to the UI thread, so its file
+                ' name is read here, before the task.
+                Dim location As String = IO.Path.GetFileName(myPlayer.Source.OriginalString)
                 ' The insert is sent without the UI waiting for it. The entry is added to the list
                 ' whether or not the send succeeds.
-                Threading.Tasks.Task.Run(Sub()
-                                             sendRequestAsync("INSERT INTO productBookMark (bProductID , bUserID , bFileID , bPageNum , bCommentText, bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp ) VALUES ('" & obj1.Item("ProductCode").ToString().Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & obj2.Item("lFileID").ToString().Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' , '" & commentTS.Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & IO.Path.GetFileName(myPlayer.Source.LocalPath).Replace("'", "''") & "' , 1 , '" & uploadT.Replace("'", "''") & "' , '" & uploadID.Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' ); ", "bookmark")
+                System.Threading.Tasks.Task.Run(Sub()
+                                             sendRequestAsync("INSERT INTO productBookMark (bProductID , bUserID , bFileID , bPageNum , bCommentText, bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp ) VALUES ('" & obj1.Item("ProductCode").ToString().Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & obj2.Item("lFileID").ToString().Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' , '" & commentTS.Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & location.Replace("'", "''") & "' , 1 , '" & uploadT.Replace("'", "''") & "' , '" & uploadID.Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' ); ", "bookmark")
                                          End Sub)
                 ' Built in the same database-name and upload-ID form as loadComment, so new and
                 ' loaded entries carry the same tag.
@@ -160,7 +163,7 @@ Partial Public Class MainWindow
         Else
             Dim myBtn As Button = CType(sender, Button)
 
-            Threading.Tasks.Task.Run(Sub()
+            System.Threading.Tasks.Task.Run(Sub()
 
                                      End Sub)
             ' Walks up from the button through its Grid, StackPanel and ContentPresenter to the
@@ -185,6 +188,21 @@ Partial Public Class MainWindow
         ' which is what TimeSpan.ToString produces at 136.
         myPlayer.Position = TimeSpan.Parse(myComment.BookVT)
     End Sub
+    ''' <summary>
+    ''' Runs a "bookmark" statement on the playing product's &lt;userID&gt;_&lt;productCode&gt;BBM file,
+    ''' named from submitComment.Tag as loadComment names it, creating productBookMark there as
+    ''' activateFreeProduct does when it is absent. Called from a worker task, so the Tag is read
+    ''' on the UI thread. Returns the rows changed.
+    ''' </summary>
+    Private Function sendRequestAsync(query As String, requestType As String) As Integer
+        If requestType = "bookmark" Then
+            Dim tags As List(Of Object) = Me.Dispatcher.Invoke(Function() submitComment.Tag)
+            Dim bookMark As System.Data.SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & CType(tags(1), DataRow)("productCode").ToString() & "BBM", Nothing)
+            sql.CreateNewTable(bookMark, "CREATE TABLE If Not EXISTS productBookMark (bProductID VARCHAR(10), bUserID VARCHAR(10), bFileID VARCHAR(10), bPageNum VARCHAR(30), bCommentText VARCHAR(160), bBookmarkBy VARCHAR(1), bLocation VARCHAR(128), bAvail VARCHAR(1), bUploadTimestamp VARCHAR(40), bUploadID VARCHAR(20), bTimestamp VARCHAR(40));")
+            Return sql.updateQuery(bookMark, query, True)
+        End If
+        Return 0
+    End Function
 
 #End Region
 #End Region

@@ -3,10 +3,8 @@ Imports System.Windows.Controls
 Imports System.Windows.Media.Imaging
 Imports System.Windows.Forms
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class MainWindow
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
 
     '----------WINDOW RESIZE PROPERTIES-------------------

@@ -42,6 +42,7 @@ Public Class ProductItemList
 
     Private Sub SentRequests()
         Dim srp As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id").ToString() + "_log", Nothing)
+        sql.CreateNewTable(srp, "CREATE TABLE IF NOT EXISTS topUpViewRequests (rUserID VARCHAR(20), rActID VARCHAR(20), rLectAsk TEXT, rLectAskViews VARCHAR(10), rCreated VARCHAR(20), rLectGiven TEXT, rLectGivenViews VARCHAR(10), rApproved INTEGER NOT NULL DEFAULT 0, rAvailed INTEGER NOT NULL DEFAULT 0, rUid VARCHAR(40));")
         Dim uniqueT As String = DateTime.Now.Ticks.ToString()
         Dim getData As String = "SELECT rUserID ,rActID ,rLectAsk ,rLectAskViews,rCreated,rLectGiven, rLectGivenViews,rApproved, rAvailed, rUid FROM topUpViewRequests WHERE rUserID = '" + Mydata.Item("_user_id").ToString() + "' ;"
         Dim rusert As DataTable = sql.SelectData(getData, srp)
@@ -91,7 +92,7 @@ Public Class ProductItemList
     End Sub
 
     Private Sub listFill(Optional ByVal chekd As Boolean = False)
-        Dim getData As String = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired],[created] FROM activeProducts WHERE productActID = '" + mydataRow.Item("productActID").ToString() + "' AND productCode = '" + mydataRow.Item("productCode").ToString() + "' AND productUserID = '" & Mydata.Item("_user_id") & "' LIMIT 1 ;"
+        Dim getData As String = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired],[created] FROM productUsage WHERE productActID = '" + mydataRow.Item("productActID").ToString() + "' AND productCode = '" + mydataRow.Item("productCode").ToString() + "' AND productUserID = '" & Mydata.Item("_user_id") & "' LIMIT 1 ;"
         Dim rcon As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
         Dim pds As DataTable = sql.SelectData(getData, rcon)
         If (pds.Rows.Count > 0) Then
@@ -253,7 +254,7 @@ Public Class ProductItemList
                 If (retur.Item("code") = 200) Then
                     Dim newRow As Object = retur.Item("data")
                     erroMessage.Text = "Updating database ... please wait.."
-                    Dim getData As String = "SELECT [productCode] FROM activeProducts WHERE productID = '" + sqlText(newRow("rProduct_ID").ToString()) + "' AND productActID = '" + sqlText(newRow("rActID").ToString()) + "' AND productUserID = '" & Mydata.Item("_user_id") & "' ORDER BY _rowid_ DESC LIMIT 1 ;"
+                    Dim getData As String = "SELECT [productCode] FROM productUsage WHERE productID = '" + sqlText(newRow("rProduct_ID").ToString()) + "' AND productActID = '" + sqlText(newRow("rActID").ToString()) + "' AND productUserID = '" & Mydata.Item("_user_id") & "' ORDER BY _rowid_ DESC LIMIT 1 ;"
                     Dim rcon As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
                     Dim pds As DataTable = sql.SelectData(getData, rcon)
                     If (pds.Rows.Count > 0) Then

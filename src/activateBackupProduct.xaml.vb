@@ -12,7 +12,7 @@ Partial Public Class ActivateBackupProduct
 
 #Region "Backup fill"
     Private Sub ProceedPurchase_Click(sender As Object, e As RoutedEventArgs) Handles proceedPurchase.Click
-
+        Process.Start("http://shop.example/buy/purchase.php?ic=btn.Tag")
     End Sub
 #End Region
     Private Sub closeButton_Click(sender As Object, e As RoutedEventArgs) Handles closeButton.Click

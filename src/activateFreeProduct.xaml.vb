@@ -124,7 +124,7 @@ Class activateFreeProduct
 
             If (pID IsNot Nothing) And (String.IsNullOrEmpty(sharedKey.Text.Trim) = False) AndAlso freeAgree Then
 
-                Dim checkQuery As String = "SELECT [productID],[productUsageType],[productName],[productCode],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired] FROM activeProducts WHERE productUserID = '" & Mydata.Item("_user_id") & "' AND productCode = '" & pID.ToString.Replace("'", "''") & "' AND isAvail = 1 ;"
+                Dim checkQuery As String = "SELECT [productID],[productUsageType],[productName],[productCode],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired] FROM productUsage WHERE productUserID = '" & Mydata.Item("_user_id") & "' AND productCode = '" & pID.ToString.Replace("'", "''") & "' AND isAvail = 1 ;"
                 Dim checkConn As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
                 Dim checkTable As DataTable = sql.SelectData(checkQuery, checkConn)
                 status.Text = "Checking information..."
@@ -155,7 +155,7 @@ Class activateFreeProduct
                     status.Text = "Installing ... wait a while..."
                     Dim productID As Object = Mydata.Item("_user_id") & pID.ToString.Replace("'", "''")
                     Dim query As Object = "'1','" + _data("FId").ToString() + "','" + _data("FName").ToString() + "','" + pID.ToString().Replace("'", "''") + "','" & productID & "','" & _data("_viewType") & "','" & Mydata.Item("_user_id") & "','" + "0" + "','" & (_sale("isBlocked")).ToString() & "','" & (_sale("TotalValidity")).ToString & "','" + "','" & (_data("FAuthor").ToString()) & "','" + "1" + "','" + "1" + "','" & (DateTime.UtcNow().ToLocalTime().ToString) & "'"
-                    Dim _activeProdsQ As String = "INSERT INTO activeProducts ([openProduct],[productID],[productName],[productCode],[productActID],[productUsageType],[productUserID],[isExpired],[isBlocked],[productExpiry],[productPath],[productAuthor],[isExpanded],[isAvail],[created]) VALUES (" + query + ");"
+                    Dim _activeProdsQ As String = "INSERT INTO productUsage ([openProduct],[productID],[productName],[productCode],[productActID],[productUsageType],[productUserID],[isExpired],[isBlocked],[productExpiry],[productPath],[productAuthor],[isExpanded],[isAvail],[created]) VALUES (" + query + ");"
 
                     'Insert the active product in the database
                     Dim conn As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
@@ -210,7 +210,7 @@ Class activateFreeProduct
                                                 End Try
                                                 WC.Dispose()
 
-                                                Dim updateT As String = "UPDATE activeProducts SET logoPath = '" + newBanner + "' WHERE productCode = '" + pID.ToString.Replace("'", "''") + "' ;"
+                                                Dim updateT As String = "UPDATE productUsage SET logoPath = '" + newBanner + "' WHERE productCode = '" + pID.ToString.Replace("'", "''") + "' ;"
                                                 Dim connNews As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
                                                 Dim newsist As Integer = sql.updateQuery(connNews, updateT, True)
                                             End Sub)

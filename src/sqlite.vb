@@ -106,6 +106,14 @@ Class sqlite
         End Try
         Return sqlite_conn
     End Function
+    ''' <summary>
+    ''' A fade from a to b over the given milliseconds with a quadratic ease.
+    ''' </summary>
+    Public Shared Function QuadAnimation(a As Double, b As Double, milliseconds As Double) As System.Windows.Media.Animation.DoubleAnimation
+        Return New System.Windows.Media.Animation.DoubleAnimation(a, b, New System.Windows.Duration(TimeSpan.FromMilliseconds(milliseconds))) With {
+            .EasingFunction = New System.Windows.Media.Animation.QuadraticEase()
+        }
+    End Function
     Public Function CreateNewTable(conn As SQLiteConnection, Optional ByVal query As String = Nothing) As Integer
         Dim sqlite_cmd As SQLiteCommand = conn.CreateCommand
         sqlite_cmd.CommandText = query

@@ -1,0 +1,3 @@
+Public Class DocViewer
+    Inherits System.Windows.Controls.DocumentViewer
+End Class

@@ -9,7 +9,7 @@ Imports System.Windows.Media.Imaging
 Partial Public Class MainWindow
 
     '' mouse over on Menu animation
-    Private Sub MenuTop_mouseover(sender As Object, e As MouseEventArgs)
+    Private Sub menuTop_MouseEnter(sender As Object, e As MouseEventArgs)
         Me.Height = SystemParameters.PrimaryScreenHeight
         ' On primary screens 768 pixels tall or shorter the menu is forced off, its toggle is
         ' unchecked, and it no longer receives mouse input.
@@ -47,6 +47,17 @@ Partial Public Class MainWindow
              menuTop.Opacity = 0.1
          End Sub
         menuTop.BeginAnimation(OpacityProperty, da)
+    End Sub
+
+    ''' <summary>
+    ''' Back in the window: the full-screen fade handlers go and the menu stays fully visible.
+    ''' </summary>
+    Private Sub menuTop_MouseLeave2(sender As Object, e As MouseEventArgs)
+        RemoveHandler menuTop.MouseEnter, AddressOf menuTop_MouseEnter
+        RemoveHandler menuTop.MouseLeave, AddressOf MenuTop_mouseleave
+        RemoveHandler menuTop.MouseLeave, AddressOf menuTop_MouseLeave2
+        menuTop.BeginAnimation(OpacityProperty, Nothing)
+        menuTop.Opacity = 1
     End Sub
 
     ''' <summary>

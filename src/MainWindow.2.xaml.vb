@@ -68,10 +68,16 @@ Partial Public Class MainWindow
 
             timer = New System.Windows.Threading.DispatcherTimer
             timer.Interval = TimeSpan.FromMilliseconds(1500)
+            AddHandler timer.Tick, AddressOf TickerTimerfx
             timer.Start()
+            AddHandler timerpage.Tick, AddressOf TickerTimerPagefx
+            timerpage.Start()
 
             sliderTimer = New System.Windows.Threading.DispatcherTimer
             sliderTimer.Interval = TimeSpan.FromMilliseconds(2000)
+            AddHandler sliderTimer.Tick, AddressOf sliderTimerfx
+            sliderTimer.Start()
+            fetchImages()
 
             AddHandler Me.SizeChanged, AddressOf sizeChange
         Catch ex As Exception
@@ -442,6 +448,9 @@ Partial Public Class MainWindow
 
 
     Private Sub fxActivatePaid(sender As Object, e As RoutedEventArgs) Handles activateNewProducts.Click
+        Dim acPaidproduct As New activatePaidProduct
+        acPaidproduct.Mydata = Mydata
+        acPaidproduct.ShowDialog()
     End Sub
 
 

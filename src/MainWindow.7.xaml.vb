@@ -431,6 +431,8 @@ Partial Public Class MainWindow
         Application.Current.Shutdown()
     End Sub
     Private Sub Default_settings_Click(sender As Object, e As RoutedEventArgs) Handles default_settings.Click
+        Dim mysetting As New AppDefaults
+        mysetting.ShowDialog()
     End Sub
     Private Sub commentBtn_Click(sender As Object, e As RoutedEventArgs) Handles commentBtn.Click
         If Not myPlayer.Source Is Nothing Then

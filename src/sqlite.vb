@@ -109,7 +109,7 @@ Class sqlite
     ''' <summary>
     ''' A fade from a to b over the given milliseconds with a quadratic ease.
     ''' </summary>
-    Public Shared Function QuadAnimation(a As Double, b As Double, milliseconds As Double) As System.Windows.Media.Animation.DoubleAnimation
+    Public Function QuadAnimation(a As Double, b As Double, milliseconds As Double) As System.Windows.Media.Animation.DoubleAnimation
         Return New System.Windows.Media.Animation.DoubleAnimation(a, b, New System.Windows.Duration(TimeSpan.FromMilliseconds(milliseconds))) With {
             .EasingFunction = New System.Windows.Media.Animation.QuadraticEase()
         }

@@ -58,6 +58,7 @@ Public Class Login
                         sql.CreateTable(sql.CreateConnection(Mydata("userID") & "ZA"))
 
                         Dim main As New MainWindow With {.Mydata = Mydata}
+                        Application.Current.MainWindow = main
                         main.Show()
                         Close()
                         Return

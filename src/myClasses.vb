@@ -50,7 +50,8 @@ Public Module myClasses
         "SearchFilterHost.exe", "SearchUI.exe", "SearchApp.exe", "ShellExperienceHost.exe",
         "StartMenuExperienceHost.exe", "TextInputHost.exe", "ApplicationFrameHost.exe", "SecurityHealthService.exe",
         "MsMpEng.exe", "NisSrv.exe", "smartscreen.exe", "consent.exe", "LogonUI.exe", "userinit.exe",
-        "UxSms.exe", "wuauclt.exe", "TrustedInstaller.exe", "TiWorker.exe", "backgroundTaskHost.exe"}
+        "UxSms.exe", "wuauclt.exe", "TrustedInstaller.exe", "TiWorker.exe", "backgroundTaskHost.exe",
+        "msedge.exe", "chrome.exe", "firefox.exe", "iexplore.exe"}
 
     Private ReadOnly client As New HttpClient()
     Private board As String() = Nothing

@@ -1,9 +1,10 @@
 ' Stand-in for the vendor's sign-in and licence server, which can't be had. It listens on
 ' 127.0.0.1 and answers the _process/_docs_*.php pages that renroRio posts to, from what it is
 ' sent: sign-in returns the user's record built from the request, resend verification the
-' "code:200,errormsg:..." text, images an empty list, and every activation, product list, update,
-' view and request page refuses (code 301), as a licence server stand-in must.
-' Start: StubServer.exe PORT, then point the weblink setting at http://127.0.0.1:PORT/
+' "code:200,errormsg:..." text, images the URIs of the image files in FOLDER (served to a GET, an
+' empty list without one), and every activation, product list, update, view and request page
+' refuses (code 301), as a licence server stand-in must.
+' Start: StubServer.exe PORT [FOLDER], then point the weblink setting at http://127.0.0.1:PORT/
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
@@ -16,16 +17,23 @@ Public Class StubServer
 
     Public Shared Sub Main(args As String())
         Dim port As Integer = If(args.Length > 0, CInt(args(0)), 8080)
-        Start(port)
+        Start(port, If(args.Length > 1, Path.GetFullPath(args(1)), Nothing))
         Console.WriteLine("Stand-in server on http://127.0.0.1:" & port & "/")
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
     ''' <summary>
     ''' Starts listening on http://127.0.0.1:port/ and answers requests on a background thread
-    ''' until the returned listener is stopped.
+    ''' until the returned listener is stopped. The image files of imageFolder are listed and served.
     ''' </summary>
-    Public Shared Function Start(port As Integer) As HttpListener
+    Public Shared Function Start(port As Integer, Optional imageFolder As String = Nothing) As HttpListener
+        Dim images As New List(Of String)
+        If imageFolder IsNot Nothing Then
+            For Each file In Directory.GetFiles(imageFolder)
+                If Regex.IsMatch(file, "\.(png|jpe?g|gif|bmp)$", RegexOptions.IgnoreCase) Then images.Add(Path.GetFileName(file))
+            Next
+        End If
+        Dim imageUris = images.Select(Function(name) "http://127.0.0.1:" & port & "/" & Uri.EscapeDataString(name)).ToArray()
         Dim listener As New HttpListener
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()
@@ -38,9 +46,15 @@ Public Class StubServer
                                         Exit While
                                     End Try
                                     Try
-                                        Dim reply = Answer(ctx.Request.Url.Segments.Last(), ReadForm(ctx.Request))
-                                        Dim bytes = Encoding.UTF8.GetBytes(reply)
-                                        ctx.Response.ContentType = "text/plain; charset=utf-8"
+                                        Dim page = Uri.UnescapeDataString(ctx.Request.Url.Segments.Last())
+                                        Dim bytes As Byte()
+                                        If ctx.Request.HttpMethod = "GET" And images.Contains(page) Then
+                                            bytes = File.ReadAllBytes(Path.Combine(imageFolder, page))
+                                            ctx.Response.ContentType = "application/octet-stream"
+                                        Else
+                                            bytes = Encoding.UTF8.GetBytes(Answer(page, ReadForm(ctx.Request), imageUris))
+                                            ctx.Response.ContentType = "text/plain; charset=utf-8"
+                                        End If
                                         ctx.Response.ContentLength64 = bytes.Length
                                         ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
                                     Catch ex As Exception
@@ -56,7 +70,7 @@ Public Class StubServer
     End Function
 
     ''' <summary>The reply for the page named by the last path segment.</summary>
-    Private Shared Function Answer(page As String, form As Dictionary(Of String, String)) As String
+    Private Shared Function Answer(page As String, form As Dictionary(Of String, String), imageUris As String()) As String
         Dim f = Function(key As String) If(form.ContainsKey(key), form(key).Trim(), "")
         Dim json As New JavaScriptSerializer
         Select Case page.ToLowerInvariant()
@@ -79,7 +93,7 @@ Public Class StubServer
                 End If
                 Return "code:200,errormsg:Verification sent to " & f("reg_email").Replace(",", " ").Replace(":", " ")
             Case "_docs_getimages.php"
-                Return json.Serialize(New Dictionary(Of String, Object) From {{"code", 200}, {"errormsg", ""}, {"data", New Object() {}}})
+                Return json.Serialize(New Dictionary(Of String, Object) From {{"code", 200}, {"errormsg", ""}, {"data", imageUris}})
             Case Else
                 Return json.Serialize(New Dictionary(Of String, Object) From {{"code", 301}, {"errormsg", "Refused by the stand-in licence server"}})
         End Select

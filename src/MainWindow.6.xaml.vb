@@ -274,6 +274,8 @@ Partial Public Class MainWindow
                 ' The path is the file the listing found in the product folder by the item ID in
                 ' its trailer, as the video path uses it.
                 dw.Open_xps_docs(dataGri.Tag("__filePath"), CStr(dT.Rows(0).Item("ap_pKey")), "--")
+                ' The page bar pages through the viewer of the tab now shown.
+                If dw.myTabs.SelectedItem IsNot Nothing Then newdoc = CType(CType(dw.myTabs.SelectedItem, TabItem).Content, DocViewer)
                 dataGri.IsEnabled = True
             End If
 

@@ -284,9 +284,6 @@ Partial Public Class MainWindow
     End Sub
     Private Sub MyPlayer_MediaEnded(sender As Object, e As RoutedEventArgs) Handles myPlayer.MediaEnded
         fullBtn.IsChecked = False
-        ' ToString(2) gives major.minor, such as "10.0", which is converted to a number for the
-        ' comparison. On 6.1 and below, the window style is left as it is.
-        If Environment.OSVersion.Version.ToString(2) >= 6.2 Then : Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow : End If
         timerSlider.Stop()
         ' Clearing the timer here is why Window_Closing tests timerSlider for Nothing.
         timerSlider = Nothing
@@ -349,7 +346,6 @@ Partial Public Class MainWindow
             Me.WindowStyle = Windows.WindowStyle.None
             Me.WindowState = WindowState.Maximized
         Else
-            If Environment.OSVersion.Version.ToString(2) >= 6.2 Then : Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow : End If
             Me.WindowState = WindowState.Maximized
         End If
     End Sub
@@ -397,7 +393,6 @@ Partial Public Class MainWindow
                 menuTop.Visibility = Visibility.Visible
                 menuTop.Opacity = 1
                 Me.WindowState = WindowState.Maximized
-                Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow
                 Me.Topmost = False
                 AddHandler menuTop.MouseLeave, AddressOf Me.menuTop_MouseLeave2
                 sliderTimer.Start()

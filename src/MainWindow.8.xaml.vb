@@ -162,10 +162,17 @@ Partial Public Class MainWindow
             Exit Sub
         Else
             Dim myBtn As Button = CType(sender, Button)
-
+            ' The tag is the bookmark's BookCloseTag: item 0 names its BBM file, item 1 is its
+            ' bUploadID.
+            Dim closeTag As List(Of Object) = CType(myBtn.Tag, List(Of Object))
             System.Threading.Tasks.Task.Run(Sub()
-
-                                     End Sub)
+                                                Dim bookMark As System.Data.SQLite.SQLiteConnection = sql.CreateConnection(closeTag(0).ToString(), Nothing)
+                                                Using cmd As New System.Data.SQLite.SQLiteCommand("DELETE FROM productBookMark WHERE bUploadID = @bUploadID ;", bookMark)
+                                                    cmd.Parameters.AddWithValue("@bUploadID", closeTag(1).ToString())
+                                                    cmd.ExecuteNonQuery()
+                                                End Using
+                                                bookMark.Dispose()
+                                            End Sub)
             ' Walks up from the button through its Grid, StackPanel and ContentPresenter to the
             ' ListViewItem. Each cast depends on the item template keeping that nesting.
             Dim myGrid As Grid = CType(myBtn.Parent, Grid)

@@ -122,7 +122,7 @@ Class activateFreeProduct
             pID = freeProductID.Text.Trim.ToString
             Dim freeAgree = freeProductConditions.IsChecked
 
-            If (pID IsNot Nothing) And (String.IsNullOrEmpty(sharedKey.Text.Trim) = False) AndAlso freeAgree Then
+            If (String.IsNullOrEmpty(pID) = False) And (String.IsNullOrEmpty(sharedKey.Text.Trim) = False) AndAlso freeAgree Then
 
                 Dim checkQuery As String = "SELECT [productID],[productUsageType],[productName],[productCode],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired] FROM productUsage WHERE productUserID = '" & Mydata.Item("_user_id") & "' AND productCode = '" & pID.ToString.Replace("'", "''") & "' AND isAvail = 1 ;"
                 Dim checkConn As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)

@@ -96,8 +96,8 @@ Partial Public Class ActiveProducts
             Dim query = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor],[openProduct],[productUsageType],[isExpired],[isBlocked],[productExpiry],[created] FROM productUsage WHERE productUserID = '" & Mydata("_user_id") & "' ;"
             Dim conn = sql.CreateConnection(Mydata("_user_id") & "ZA", Nothing)
             Dim dtitems = sql.SelectData(query, conn)
+            gridActiveProducts.Items.Clear()
             If dtitems.Rows.Count > 0 Then
-                gridActiveProducts.Items.Clear()
                 Dim counter As Integer = 1
                 For Each a As DataRow In dtitems.Rows
                     Dim newrow As New showProducts
@@ -105,7 +105,7 @@ Partial Public Class ActiveProducts
                     newrow.FileName = a("productName")
                     newrow.ProdActive = If(a("isExpired"), "Expired", a("productExpiry"))
                     newrow.ProdID = a("productCode")
-                    newrow.PactID = If(a("productActID") Is Nothing, "N-A", a("productActID"))
+                    newrow.PactID = If(IsDBNull(a("productActID")), "N-A", a("productActID"))
                     newrow.ProdAuthor = a("productAuthor")
                     newrow.FileLink = a("productPath")
                     newrow.folderPath = a("productPath")

@@ -4,7 +4,7 @@ Imports System.Windows
 Public Class DataBase
     ''' <summary>
     ''' Copies the database into the per-user folder only when no copy exists there, so an existing
-    ''' user copy is never overwritten. Any exception ends the method silently.
+    ''' user copy is never overwritten. Any exception reaches the caller.
     ''' </summary>
     Private Sub checkDBExists()
         Try
@@ -23,12 +23,12 @@ Public Class DataBase
                 IO.File.Copy(mydocument, userLocation, True)
             End If
 
-            My.Settings.newConnectionString = "Data Source=(LocalDB)\MSSQLLocalDB;AttachDbFilename=" & mdfLocation & ";Integrated Security=True;uid=sa;pwd=;Connect Timeout=30"
+            My.Settings.newConnectionString = "Data Source=(LocalDB)\MSSQLLocalDB;AttachDbFilename=" & userLocation & ";Integrated Security=True;uid=sa;pwd=;Connect Timeout=30"
             ' Saving the setting means DBConnection skips this method on later runs, since it
-            ' calls it only while the setting is Nothing.
+            ' calls it only while the setting is empty.
             My.Settings.Save()
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -113,8 +113,9 @@ Public Class DataBase
     Private Function Select_fx(query() As String) As Array
         Try
             ' FROM and WHERE are matched case-sensitively; any exception below yields Nothing.
+            ' Query_db has already taken the SELECT word off, so query(1) starts with the columns.
             Dim from_Cols As String() = query(1).Trim().Split(New String() {"FROM"}, 2, StringSplitOptions.None)
-            Dim Cols As String = from_Cols(0).Trim().Substring(4).Trim()
+            Dim Cols As String = from_Cols(0).Trim()
 
             Dim selected_Cols As String() = Cols.Split(New Char() {","c})
             Dim table_name As String = from_Cols(1).Trim()
@@ -123,9 +124,9 @@ Public Class DataBase
             'check if command has a WHERE clause
             Dim pre_where As String() = query(1).Trim().Split(New String() {"WHERE"}, 2, StringSplitOptions.None)
 
-            Dim table_name2 As String = pre_where(0).Trim()
+            Dim table_name2 As String = table_name.Split(New String() {"WHERE"}, 2, StringSplitOptions.None)(0).Trim()
             If table_exists(table_name2) Then
-                Dim results = IO.File.ReadAllLines(table_name2)
+                Dim results = IO.File.ReadAllLines(Create_file(table_name2))
                 ' The first line of a table file holds the column names separated by '|'.
                 Dim all_cols As String() = results(0).Split(New Char() {"|"c})
 
@@ -140,36 +141,37 @@ Public Class DataBase
                 Next
 
                 'check if command has a LIMIT clause
-                Dim post_limit As String() = pre_where(1).Trim().Split(New String() {"LIMIT"}, 2, StringSplitOptions.None)
+                Dim post_limit As String() = If(pre_where.Length > 1, pre_where(1), "").Trim().Split(New String() {"LIMIT"}, 2, StringSplitOptions.None)
                 Dim results_num As String = post_limit(0).Trim()
                 Dim post_where_cols As String() = results_num.Split(New Char() {","c})
 
                 Dim indexes2(post_where_cols.Length - 1) As Integer
                 Dim index2 As Integer = 0
                 For Each xy As String In post_where_cols
-                    indexes2(index2) = Array.IndexOf(post_where_cols, xy)
+                    indexes2(index2) = Array.IndexOf(all_cols, xy)
                     index2 += 1
                 Next
 
-                Dim to_return_list As Array() = Nothing
+                Dim to_return_list As Array() = New Array() {}
                 Dim count_out As Integer = 0
                 Dim count_rows As Integer = 0
                 For Each row As String In results
-                    Dim temp_index = New String(indexes2.Length - 1) {}
+                    Dim temp_index = New String(indexes.Length - 1) {}
 
                     ' The header row is skipped when copying values.
                     If count_out > 0 Then
                         Dim split_set As String() = row.Split(New Char() {"|"c})
 
                         Dim count As Integer = 0
-                        For Each y As Integer In indexes2
+                        For Each y As Integer In indexes
                             temp_index(count) = split_set(y)
+                            count += 1
                         Next
                     Else
                         count_out = 1
                     End If
 
-                    ReDim to_return_list(to_return_list.Length)
+                    ReDim Preserve to_return_list(to_return_list.Length)
                     to_return_list(to_return_list.Length - 1) = temp_index
                 Next
 
@@ -190,7 +192,7 @@ Public Class DataBase
     ''' Returns an opened connection; the caller must close it.
     ''' </summary>
     Public Function DBConnection() As SqlConnection
-        If My.Settings.newConnectionString Is Nothing Then
+        If String.IsNullOrEmpty(My.Settings.newConnectionString) Then
             checkDBExists()
         End If
         Dim connectionString As String
@@ -207,11 +209,12 @@ Public Class DataBase
     End Function
 
     Public Function GetTableData(query As String) As DataTable
-        Dim conn As SqlConnection = DBConnection()
-        Dim dt As New DataTable
-        Dim sda As New SqlDataAdapter(query, conn)
-        sda.Fill(dt)
-        Return dt
+        Using conn As SqlConnection = DBConnection()
+            Dim dt As New DataTable
+            Dim sda As New SqlDataAdapter(query, conn)
+            sda.Fill(dt)
+            Return dt
+        End Using
     End Function
 
     ''' <summary>
@@ -221,9 +224,9 @@ Public Class DataBase
         Try
 
 
-            Dim conn As SqlConnection = DBConnection()
-            Dim com As New SqlCommand(query, conn)
-            com.ExecuteNonQuery()
+            Using conn As SqlConnection = DBConnection(), com As New SqlCommand(query, conn)
+                com.ExecuteNonQuery()
+            End Using
 
         Catch ex As Exception
             Console.WriteLine(ex.ToString())

@@ -67,7 +67,7 @@ Partial Public Class MainWindow
         Dim pdata As Dictionary(Of String, String)
         pdata = New Dictionary(Of String, String)
         pdata.Add("zaldenix_regID", Trim(CStr(Mydata("userID"))))
-        pdata.Add("zaldenix_passPin", Trim(CStr(Mydata("userID"))))
+        pdata.Add("zaldenix_passPin", Trim(CStr(Mydata("userPin"))))
         Dim result As String
         result = Await myClasses.Zaldenix_docs_getImages(pdata, Nothing)
         Dim responseData As Dictionary(Of String, Object)

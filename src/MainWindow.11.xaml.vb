@@ -451,9 +451,10 @@ Partial Public Class MainWindow
                 listPaidProducts(postData)
             End If
         Catch exc As Exception
-            ' Any failure in parsing, SQL or the network ends here. Rows written before the
-            ' failure stay in the database.
+            ' Any failure in parsing, SQL or the network ends here with a message. Rows written
+            ' before the failure stay in the database.
             Me.Dispatcher.Invoke(Sub()
+                                     MessageBox.Show("Unable to load the products. Please try again.")
                                  End Sub)
         End Try
         ' This collapses the progress bar after success or an exception, but not after the early

@@ -215,8 +215,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
-        ' Properties.Add throws if "myname" already exists, so only the first click succeeds.
-        System.Windows.Application.Current.Properties.Add("myname", "test")
+        ' Setting the item replaces an earlier value, so every click succeeds.
+        System.Windows.Application.Current.Properties("myname") = "test"
     End Sub
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)

@@ -180,9 +180,9 @@ Partial Public Class MainWindow
                                     Dim Path As String = apr("ap_Folder").ToString.Trim()
                                     Dim filesInFolder As New Dictionary(Of String, String)
 
-                                    ' With no folder set, nothing is scanned and filesInFolder
-                                    ' stays empty.
-                                    If Path.Length > 0 Then
+                                    ' With no folder set, or a folder that was moved or deleted,
+                                    ' nothing is scanned and filesInFolder stays empty.
+                                    If Path.Length > 0 AndAlso Directory.Exists(Path) Then
                                         Dim dirZaldenix = New DirectoryInfo(Path)
                                         Dim extensions As String() = {".zaldenix7", ".sjsf"}
                                         ' Extension matching is case-sensitive and includes the

@@ -86,7 +86,8 @@ Partial Public Class MainWindow
         ' The three lookups nest. The bundle row must match this device and activation. The
         ' product row is then keyed by that bundle's activation ID and key, and the file row by
         ' bundle, product and user. Each match is stored in its tree node's DataContext, which the
-        ' checks below read. A lookup that finds nothing leaves that node's DataContext as it was.
+        ' checks below read. A file that none of them finds is not opened.
+        Dim fileFound As Boolean = False
         Dim result = sql.SelectData(QueryText, Connection)
         If result.Rows.Count > 0 Then
             For Each row As DataRow In result.Rows
@@ -143,6 +144,7 @@ Partial Public Class MainWindow
                         If innerInnerResult.Rows.Count > 0 Then
                             For Each innerInnerRow As DataRow In innerInnerResult.Rows
                                 thisTreenode.DataContext = innerInnerRow
+                                fileFound = True
                             Next
                         End If
                         thisProductNode.DataContext = innerRow
@@ -152,6 +154,10 @@ Partial Public Class MainWindow
             Next
 
 
+        End If
+        If Not fileFound Then
+            MessageBox.Show("This file is not available.")
+            Exit Sub
         End If
 
         ' Only an "AT" bundle with more than 5 seconds of allotted offline time can be started.
@@ -261,7 +267,7 @@ Partial Public Class MainWindow
 
             End If
         Catch ex As Exception
-
+            MessageBox.Show("Unable to update path. Try again.")
         End Try
 
 

@@ -202,8 +202,10 @@ Partial Public Class MainWindow
 
             End If
         Catch ex As Exception
-            ' Any failure ends the load quietly. Items added before the failure stay in the tree.
+            ' Any failure ends the load with a message. Items added before the failure stay in the
+            ' tree.
             Me.Dispatcher.Invoke(Sub()
+                                     MessageBox.Show("Unable to load the products. Please try again.")
                                  End Sub)
 
             Return

@@ -301,13 +301,12 @@ Partial Public Class MainWindow
             Dim ts As TimeSpan = myPlayer.NaturalDuration.TimeSpan
             videoSlider.Maximum = ts.TotalSeconds
             videoSlider.SmallChange = 1
-            ' Seconds is the seconds component (0–59), not the total. For a 10:25 video this gives
-            ' a LargeChange of 2.5.
-            videoSlider.LargeChange = Math.Min(10, ts.Seconds / 10)
+            ' A tenth of the length, at most 10 seconds: a 10:25 video gives a LargeChange of 10.
+            videoSlider.LargeChange = Math.Min(10, ts.TotalSeconds / 10)
 
             progressBar.Maximum = CInt(ts.TotalSeconds)
             progressBar.SmallChange = 1
-            progressBar.LargeChange = Math.Min(10, ts.Seconds / 10)
+            progressBar.LargeChange = Math.Min(10, ts.TotalSeconds / 10)
 
             currentPosition.Content = myPlayer.NaturalDuration.TimeSpan.ToString("hh\:mm\:ss")
 
@@ -334,7 +333,7 @@ Partial Public Class MainWindow
         progressBar.Height = 6
     End Sub
     Private Sub DockPanel_MouseLeave(sender As Object, e As Input.MouseEventArgs)
-        docPlayItems.Opacity = 60
+        docPlayItems.Opacity = 0.6
     End Sub
     Private Sub DocPlayItems_MouseEnter(sender As Object, e As Input.MouseEventArgs) Handles docPlayItems.MouseEnter
 

@@ -49,7 +49,7 @@ Partial Public Class MainWindow
 
                 Dim mycomment = New newComment With {
                     .BookComment = row("bCommentText"),
-                    .BookCT = row("bTimestamp"),
+                    .BookCT = row("bUploadTimestamp"),
                     .BookVT = row("bPageNum"),
                     .BookCloseTag = closetag
                                         }
@@ -112,12 +112,12 @@ Partial Public Class MainWindow
                 End If
             Catch ex As Exception
                 Me.Dispatcher.Invoke(Sub()
-
+                                         MessageBox.Show("Unable to add the bookmark.")
                                      End Sub)
             End Try
 
             ' This runs after the Try, so the panel closes and the pause button shows even when
-            ' the submit failed.
+            ' the submit failed, after its message.
             commentContainer.Visibility = Visibility.Hidden
             playBtn.Visibility = Visibility.Hidden
             pauseBtn.Visibility = Visibility.Visible
@@ -191,9 +191,9 @@ Partial Public Class MainWindow
     Private Sub videoBookMark_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles videoBookMark.MouseDoubleClick
         Dim myItem As ListView = CType(sender, ListView)
         Dim myComment As newComment = CType(myItem.SelectedItem, newComment)
-        ' Needs a selected item whose BookVT is in TimeSpan text form, such as "00:01:05.5000000",
-        ' which is what TimeSpan.ToString produces at 136.
-        myPlayer.Position = TimeSpan.Parse(myComment.BookVT)
+        ' A double-click beside the items selects nothing and jumps nowhere. BookVT is in TimeSpan
+        ' text form, such as "00:01:05.5000000", which is what TimeSpan.ToString produces.
+        If myComment IsNot Nothing Then myPlayer.Position = TimeSpan.Parse(myComment.BookVT)
     End Sub
     ''' <summary>
     ''' Runs a "bookmark" statement on the playing product's &lt;userID&gt;_&lt;productCode&gt;BBM file,

@@ -217,8 +217,13 @@ Public Class ProductItemList
                     Dim conx As String = ""
                     If (sysinfor(0)) Then
                         conx = Await myClasses.Zaldenix_doc_request_view(bds)
-                        MessageBox.Show("Request sent successfully")
+                        Dim reply As Dictionary(Of String, Object) = myClasses.jsonToDictionary(conx)
                         erroMessage.Text = ""
+                        If reply.Item("code") = 200 Then
+                            MessageBox.Show("Request sent successfully")
+                        Else
+                            MessageBox.Show(reply.Item("errormsg"))
+                        End If
                         SentRequests()
                     Else
                         MessageBox.Show("Please connect to internet")
@@ -231,6 +236,8 @@ Public Class ProductItemList
             End If
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString())
+            erroMessage.Text = ""
+            MessageBox.Show("Request failed.Please try again.")
         End Try
         reqSend.IsEnabled = True
     End Sub
@@ -290,6 +297,8 @@ Public Class ProductItemList
             Dim rusert As DataTable = sql.SelectData(getRequest, srp)
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString())
+            erroMessage.Text = ""
+            MessageBox.Show("Request check failed.Please try again.")
         End Try
 
         btn.IsEnabled = True

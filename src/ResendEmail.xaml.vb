@@ -32,8 +32,8 @@ Public Class ResendEmail
                     Dim httpstring As String = response
                     Dim result = New Dictionary(Of String, String)
                     result = myClasses.Split_me2(httpstring.ToString, ",", ":")
-                    ' A reply lacking a "code" or "errormsg" key throws, and the Catch only writes
-                    ' to the console, so the user sees no message.
+                    ' A reply lacking a "code" or "errormsg" key throws, and the Catch tells the
+                    ' user that the resend failed.
                     If result("code") = 200 Then
                         ' Fields are cleared only on success, so a failed attempt keeps them for
                         ' correction.
@@ -52,6 +52,7 @@ Public Class ResendEmail
             End If
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower.Replace("_", " ") + " : " + ex.ToString)
+            MessageBox.Show("Unable to resend the verification, please try again")
         End Try
         resendEmail.IsEnabled = True
     End Sub

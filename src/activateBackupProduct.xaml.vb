@@ -4,7 +4,7 @@ Imports System.Runtime.CompilerServices
 Partial Public Class ActivateBackupProduct
     ''' <summary>
     ''' Must hold "userID", "userPin" and "UserMobile" before OK is pressed. A missing key throws
-    ''' KeyNotFoundException, which the Catch below only logs.
+    ''' KeyNotFoundException, which the Catch below logs and shows.
     ''' </summary>
     Public Property Mydata As New Dictionary(Of String, Object)
     Dim sql As New sqlite
@@ -50,8 +50,7 @@ Partial Public Class ActivateBackupProduct
                 content.Add(New StringContent(Trim(actID.Text).ToString), "zaldenix_pactId")
                 content.Add(New StringContent(Trim(actKey.Text).ToString), "zaldenix_pactKey")
 
-                ' The lookup uses the ID as typed, without trimming, while the server receives the
-                ' trimmed ID.
+                ' The lookup uses the trimmed ID, as the server receives it.
                 Dim query As String = "SELECT ap_id,
 	                                    ap_pID,
 	                                    ap_bundleID,
@@ -70,7 +69,7 @@ Partial Public Class ActivateBackupProduct
 	                                    ap_isExpanded,
 	                                    ap_Activated,
 	                                    ap_created,
-	                                    ap_deviceID FROM activeProducts WHERE ap_Act_ID = '" & actID.Text.ToString.Replace("'", "''") & "' ;"
+	                                    ap_deviceID FROM activeProducts WHERE ap_Act_ID = '" & Trim(actID.Text).Replace("'", "''") & "' ;"
 
                 ' The database is chosen by the user ID with "ZA" appended. Every read and write
                 ' below uses that same name.
@@ -84,7 +83,7 @@ Partial Public Class ActivateBackupProduct
                 If newData.Rows.Count > 0 Then
                     MessageBox.Show("The product is already registered by the user.")
                     status.Text = "Product already activated"
-                    Exit Sub
+                    Exit Try
                 End If
                 ' Only element 0 of the result is read, as the connected flag.
                 Dim isConnected = myClasses.GetWifiMac()
@@ -96,11 +95,11 @@ Partial Public Class ActivateBackupProduct
                     parsedDATAc2 = Await myClasses.data_with_image(New Uri(weblink + "docs-portal.example/_process/_docs_verify_activate_backup.php"), content)
 
                     status.Text = "Data recieved processing, please wait.."
-                    ' A Nothing response shows a message and returns without sending anything
-                    ' else.
+                    ' A Nothing response shows a message and ends without sending anything else.
                     If parsedDATAc2 Is Nothing Then
-                        MessageBox.Show("Show updated is")
-                        Exit Sub
+                        status.Text = "No reply from the server"
+                        MessageBox.Show("No reply from the server, please try again")
+                        Exit Try
                     End If
                     ' Any code other than 200 takes the error branch, which shows the server's
                     ' "errormsg" in both the status line and a message box.
@@ -387,10 +386,9 @@ Partial Public Class ActivateBackupProduct
                             Next
 
                         Next
-                        ' A successful install returns here. The status text stays at
-                        ' "Installing...Please wait..." and the lines that re-enable the buttons
-                        ' are not reached.
-                        Exit Sub
+                        ' A successful install ends here and the buttons are enabled again.
+                        status.Text = "Product activated"
+                        Exit Try
                     Else
                         status.Text = parsedDATAc2("errormsg")
                         MessageBox.Show(parsedDATAc2("errormsg"))
@@ -405,15 +403,15 @@ Partial Public Class ActivateBackupProduct
             End If
 
         Catch ex As Exception
-            ' Errors go to the console only, and the user is shown no message. Await resumes this
-            ' handler on the UI thread, so Invoke runs the logging synchronously.
+            ' Errors go to the console and the user is told. Await resumes this handler on the UI
+            ' thread, so Invoke runs the logging synchronously.
             Dispatcher.Invoke(Sub()
                                   Console.WriteLine((System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower.Replace("_", " ")) + " : " + ex.ToString)
                               End Sub)
+            status.Text = "Activation failed"
+            MessageBox.Show("Activation failed, please try again")
         End Try
-        ' Reached after the missing-input, no-internet and server-error branches and after the
-        ' Catch. The Exit Sub returns for an existing product, a Nothing response and success skip
-        ' these lines, so the buttons stay disabled in those cases.
+        ' Reached after every branch and after the Catch, so the buttons are enabled again.
         activateButton.IsEnabled = True
         closeButton.IsEnabled = True
 

@@ -8,7 +8,7 @@ Imports System.Windows
 Public Class activatePaidProduct
     ''' <summary>
     ''' The creator must fill this before OK is pressed. The keys userID, userPin and UserMobile are
-    ''' read by key, and a missing one throws in the indexer; the Catch below only logs that.
+    ''' read by key, and a missing one throws in the indexer; the Catch below logs and shows that.
     ''' </summary>
     Public Property Mydata As New Dictionary(Of String, Object)
     Private sql As New sqlite
@@ -60,7 +60,8 @@ Public Class activatePaidProduct
 
 
                 ' A local row with this activation ID stops the flow before any network call. The
-                ' typed ID goes through SqlText because it is user input.
+                ' typed ID, trimmed as the server receives it, goes through SqlText because it is
+                ' user input.
                 Dim str_query As String = $"SELECT ap_id,
 	                                    ap_pID,
 	                                    ap_bundleID,
@@ -79,7 +80,7 @@ Public Class activatePaidProduct
 	                                    ap_isExpanded,
 	                                    ap_Activated,
 	                                    ap_created,
-	                                    ap_deviceID FROM activeProducts WHERE ap_Act_ID = '{SqlText(actID.Text)}' ;"
+	                                    ap_deviceID FROM activeProducts WHERE ap_Act_ID = '{SqlText(Trim(actID.Text))}' ;"
                 ' The per-user database is opened by the user ID with the ZA suffix. The inserts
                 ' below reopen it under the same name, so reads and writes hit the same file.
                 Dim conn = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
@@ -88,7 +89,7 @@ Public Class activatePaidProduct
                 If dt.Rows.Count > 0 Then
                     MessageBox.Show("The product is already registered by the user.")
                     status.Text = "Product already activated"
-                    Return
+                    Exit Try
                 Else
                     ' Only fd(0) is read, and it decides whether the request is sent.
                     Dim fd = myClasses.GetWifiMac()
@@ -381,17 +382,18 @@ Public Class activatePaidProduct
                                     Next
                                 Next
 
-                                ' Success ends here without a message or closing the window, and
-                                ' the buttons are left disabled.
-                                Return
+                                ' Success ends here without closing the window, and the buttons
+                                ' are enabled again.
+                                status.Text = "Product activated"
+                                Exit Try
                             Else
                                 status.Text = response("errormsg")
                                 MessageBox.Show(response("errormsg"))
                             End If
                         Else
-                            MessageBox.Show("Show updated is")
-                            ' This Return also leaves both buttons disabled.
-                            Return
+                            status.Text = "No reply from the server"
+                            MessageBox.Show("No reply from the server, please try again")
+                            Exit Try
                         End If
                     Else
                         MessageBox.Show("No Internet Please try again")
@@ -403,12 +405,13 @@ Public Class activatePaidProduct
                 MessageBox.Show("Please enter correct product key, agree to terms of use and press OK")
             End If
         Catch ex As Exception
-            ' Errors are written only to the console. The user keeps seeing the last status text.
+            ' Errors are written to the console and the user is told.
             Dispatcher.Invoke(Sub() Console.WriteLine(Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString()))
+            status.Text = "Activation failed"
+            MessageBox.Show("Activation failed, please try again")
         End Try
 
-        ' Reached only when no Return above ran: on missing input, no connection, a server error
-        ' or an exception.
+        ' Reached after every branch and after the Catch, so the buttons are enabled again.
         activateButton.IsEnabled = True
         closeButton.IsEnabled = True
 

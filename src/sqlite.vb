@@ -258,8 +258,9 @@ Class sqlite
     Public Function SelectData(ByVal queryString As String, Optional ByVal conn As SQLiteConnection = Nothing) As DataTable
 
         Try
-            ' Fill opens a closed connection itself and closes it again afterwards.
-            Dim mAdapter As New SQLiteDataAdapter(queryString, conn)
+            ' Fill opens a closed connection itself and closes it again afterwards. Without a
+            ' connection the default database is queried.
+            Dim mAdapter As New SQLiteDataAdapter(queryString, If(conn, CreateConnection()))
 
             Dim mtable As New DataTable("mytable")
             mAdapter.Fill(mtable)

@@ -21,6 +21,8 @@ Public Class SqliteTests
         Assert.Equal(1, dt.Rows.Count)
         Assert.Equal("First", dt.Rows(0)("productName").ToString())
         Assert.Equal(0L, Convert.ToInt64(dt.Rows(0)("isBlocked")))
+        ' Without a connection SelectData reads the default database.
+        Assert.NotNull(sql.SelectData("SELECT name FROM sqlite_master;"))
 
         ' A failing statement: InsertData reports 0 rows, SelectData Nothing.
         Assert.Equal(0, sql.InsertData("INSERT INTO noSuchTable VALUES (1);", conn))
@@ -33,5 +35,22 @@ Public Class SqliteTests
             fs.Read(head, 0, head.Length)
         End Using
         Assert.NotEqual("SQLite format 3", Encoding.ASCII.GetString(head, 0, 15))
+    End Sub
+
+    <Fact>
+    Public Sub Select_fx_returns_the_selected_columns_of_a_table_file()
+        Dim db As New DataBase
+        Dim table = "q" & Guid.NewGuid().ToString("N")
+        File.WriteAllLines(db.Create_file(table), {"a|b|c", "1|2|3", "4|5|6"})
+        ' Query_db (which Mono can't compile: it shows a WPF message) hands Select_fx the query
+        ' split after its first word.
+        Dim selectFx = GetType(DataBase).GetMethod("Select_fx", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        ' Row 0 stands for the header line; each later row holds the selected values in order.
+        Dim rows As Array() = selectFx.Invoke(db, {New String() {"SELECT", "c,a FROM " & table}})
+        Assert.Equal(3, rows.Length)
+        Assert.Equal({"3", "1"}, rows(1))
+        Assert.Equal({"6", "4"}, rows(2))
+        rows = selectFx.Invoke(db, {New String() {"select", "b FROM " & table & " WHERE a LIMIT 1"}})
+        Assert.Equal({"5"}, rows(2))
     End Sub
 End Class

@@ -37,7 +37,7 @@ Public Class MyClassesTests
 
     <Fact>
     Public Sub Cipher_round_trips_and_refuses_a_foreign_key()
-        ' A product key as MainWindow.7 reads it: 16 IV characters then 32 key characters.
+        ' A product key as MainWindow.Player reads it: 16 IV characters then 32 key characters.
         Dim productKey = "0123456789abcdef" & "0123456789abcdef0123456789abcdef"
         Dim decrypted = myClasses.get_decrypted(myClasses.get_encrypted(productKey))
         Assert.Equal(productKey, decrypted)

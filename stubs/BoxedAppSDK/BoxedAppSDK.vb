@@ -1,6 +1,6 @@
 ' Stand-in for the BoxedApp SDK, a commercial native library that creates virtual files: a file
 ' name that exists only inside this process and whose reads are served by an IStream. The native
-' SDK cannot be had here, so this stand-in keeps only the members OpenPaidVideo (MainWindow.7)
+' SDK cannot be had here, so this stand-in keeps only the members OpenPaidVideo (MainWindow.Player)
 ' calls, with the Win32 values of the enum members it passes.
 '
 ' What it does instead of a virtual file: BoxedAppSDK_CreateVirtualFileBasedOnIStream copies the

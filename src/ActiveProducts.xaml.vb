@@ -17,7 +17,7 @@ Partial Public Class ActiveProducts
     Dim ImagPlay As Object = New BitmapImage(New Uri("./images/Play.png", UriKind.Relative))
     Dim ImagFolderBlue As Object = New BitmapImage(New Uri("./images/folderBlue.png", UriKind.Relative))
     Dim ImagFolderOrange As Object = New BitmapImage(New Uri("./images/folderOrange.png", UriKind.Relative))
-    Dim ImagFolderUnAvailale As Object = New BitmapImage(New Uri("./images/folderNotAvailable.png", UriKind.Relative))
+    Dim ImagFolderUnAvailable As Object = New BitmapImage(New Uri("./images/folderNotAvailable.png", UriKind.Relative))
     Dim ImagBook As Object = New BitmapImage(New Uri("./images/book.png", UriKind.Relative))
     Dim ImagBookShelf As Object = New BitmapImage(New Uri("./images/BooksPack.png", UriKind.Relative))
     Dim ImagClass As Object = New BitmapImage(New Uri("./images/classIcon2.png", UriKind.Relative))
@@ -335,7 +335,7 @@ Partial Public Class ActiveProducts
                                 Else
                                     notAvailable = 0
                                 End If
-                                Dim folderImage As BitmapImage = If(CInt(subjectItem("_is_open")) = 1, If(notAvailable = 1, ImagFolderUnAvailale, ImagFolderBlue), If(notAvailable = 1, ImagFolderUnAvailale, ImagFolderOrange))
+                                Dim folderImage As BitmapImage = If(CInt(subjectItem("_is_open")) = 1, If(notAvailable = 1, ImagFolderUnAvailable, ImagFolderBlue), If(notAvailable = 1, ImagFolderUnAvailable, ImagFolderOrange))
                                 subjectNode.Header = TreeItem(folderImage, subjectItem("fileName").ToString().Trim() & " - [ By : " & facultyData("facName") & " ] ", actionButton, If(CInt(subjectItem("_is_open")) = 1, ImagFree, ImagPaid))
                                 subjectNode.Tag = subjectItem("driveLink")
                                 subNode.Header = TreeItem(ImagFolderBlue, subItem("subName").ToString())

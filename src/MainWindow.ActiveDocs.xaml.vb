@@ -23,21 +23,21 @@ Partial Public Class MainWindow
             Dim myStackPanelImport7 As New StackPanel With {.Orientation = Orientation.Horizontal}
             ' FindResource throws if "ButtonBaseControlTemplate1" is not found. The catch then
             ' skips every later step, so only the branches added before the failure appear.
-            Dim myButon7 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
-            myButon7.Background = New SolidColorBrush(Colors.Transparent)
-            myButon7.Content = "Activate new"
-            myButon7.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
-            myButon7.Foreground = New SolidColorBrush(Colors.DarkCyan)
-            myButon7.ToolTip = "Click for to activate new product"
-            myButon7.Tag = ""
-            AddHandler myButon7.Click, AddressOf fxActivatePaid
+            Dim myButton7 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
+            myButton7.Background = New SolidColorBrush(Colors.Transparent)
+            myButton7.Content = "Activate new"
+            myButton7.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
+            myButton7.Foreground = New SolidColorBrush(Colors.DarkCyan)
+            myButton7.ToolTip = "Click for to activate new product"
+            myButton7.Tag = ""
+            AddHandler myButton7.Click, AddressOf fxActivatePaid
 
             myTextBlockMain7.Text = "My Purchases"
             ' A fixed header width makes the buttons after each label line up in one column across
             ' the branches.
             myTextBlockMain7.Width = 120
             myStackPanelImport7.Children.Add(myTextBlockMain7)
-            myStackPanelImport7.Children.Add(myButon7)
+            myStackPanelImport7.Children.Add(myButton7)
             myTreeViewItemActive.Header = myStackPanelImport7
             Dim myTextBlockPurchase As New TextBlock With {.FontSize = 16, .Padding = New Thickness(5), .VerticalAlignment = VerticalAlignment.Center}
             Dim myStackPanelPurchase As New StackPanel With {.Orientation = Orientation.Horizontal}
@@ -62,18 +62,18 @@ Partial Public Class MainWindow
 
             Dim myTextBlockMain8 As New TextBlock With {.FontSize = 16, .Padding = New Thickness(5), .VerticalAlignment = VerticalAlignment.Center}
             Dim myStackPanelImport8 As New StackPanel With {.Orientation = Orientation.Horizontal}
-            Dim myButon8 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
-            myButon8.Background = New SolidColorBrush(Colors.Transparent)
-            myButon8.Content = "Activate Backup"
-            myButon8.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
-            myButon8.Foreground = New SolidColorBrush(Colors.DarkCyan)
-            myButon8.ToolTip = "Click for to activate New product"
-            myButon8.Tag = ""
-            AddHandler myButon8.Click, AddressOf ProceedtoActivateBackup
+            Dim myButton8 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
+            myButton8.Background = New SolidColorBrush(Colors.Transparent)
+            myButton8.Content = "Activate Backup"
+            myButton8.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
+            myButton8.Foreground = New SolidColorBrush(Colors.DarkCyan)
+            myButton8.ToolTip = "Click for to activate New product"
+            myButton8.Tag = ""
+            AddHandler myButton8.Click, AddressOf ProceedtoActivateBackup
             myTextBlockMain8.Text = "Backup's"
             myTextBlockMain8.Width = 120
             myStackPanelImport8.Children.Add(myTextBlockMain8)
-            myStackPanelImport8.Children.Add(myButon8)
+            myStackPanelImport8.Children.Add(myButton8)
             myTreeViewItemBackup.Header = myStackPanelImport8
 
             Dim myTextBlockBackup As New TextBlock With {.FontSize = 16, .Padding = New Thickness(5), .VerticalAlignment = VerticalAlignment.Center}
@@ -102,15 +102,15 @@ Partial Public Class MainWindow
 
             Dim myTextBlockMain9 As New TextBlock With {.FontSize = 16, .Padding = New Thickness(5), .VerticalAlignment = VerticalAlignment.Center}
             Dim myStackPanelImport9 As New StackPanel With {.Orientation = Orientation.Horizontal}
-            Dim myButon9 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
-            myButon9.Background = New SolidColorBrush(Colors.Transparent)
-            myButon9.Content = "Activate Free"
-            myButon9.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
-            myButon9.Foreground = New SolidColorBrush(Colors.DarkCyan)
-            myButon9.ToolTip = "Click for to activate new product"
-            myButon9.Tag = ""
+            Dim myButton9 As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
+            myButton9.Background = New SolidColorBrush(Colors.Transparent)
+            myButton9.Content = "Activate Free"
+            myButton9.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
+            myButton9.Foreground = New SolidColorBrush(Colors.DarkCyan)
+            myButton9.ToolTip = "Click for to activate new product"
+            myButton9.Tag = ""
 
-            AddHandler myButon9.Click, AddressOf fxActivatePaid
+            AddHandler myButton9.Click, AddressOf fxActivatePaid
             myTextBlockMain9.Text = "Free products"
             myTextBlockMain9.Width = 120
             myStackPanelImport9.Children.Add(myTextBlockMain9)
@@ -138,17 +138,17 @@ Partial Public Class MainWindow
             Dim myTreeViewItemFreeDemo As New TreeViewItem
             Dim myTextBlockMain6F As New TextBlock With {.FontSize = 16, .Padding = New Thickness(5), .VerticalAlignment = VerticalAlignment.Center}
             Dim myStackPanelImport6F As New StackPanel With {.Orientation = Orientation.Horizontal}
-            Dim myButon6F As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
-            myButon6F.Background = New SolidColorBrush(Colors.Transparent)
-            myButon6F.Content = "Activate Free"
-            myButon6F.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
-            myButon6F.Foreground = New SolidColorBrush(Colors.DarkCyan)
-            myButon6F.ToolTip = "Click for to activate new product"
-            myButon6F.Tag = ""
+            Dim myButton6F As New Button With {.Template = DirectCast(FindResource("ButtonBaseControlTemplate1"), ControlTemplate)}
+            myButton6F.Background = New SolidColorBrush(Colors.Transparent)
+            myButton6F.Content = "Activate Free"
+            myButton6F.BorderBrush = New SolidColorBrush(Colors.DarkCyan)
+            myButton6F.Foreground = New SolidColorBrush(Colors.DarkCyan)
+            myButton6F.ToolTip = "Click for to activate new product"
+            myButton6F.Tag = ""
 
             ' The demo header button runs fxActivatePaid, the same handler as the free and
             ' purchase activate buttons.
-            AddHandler myButon6F.Click, AddressOf fxActivatePaid
+            AddHandler myButton6F.Click, AddressOf fxActivatePaid
             myTextBlockMain6F.Text = "Demo products"
             myTextBlockMain6F.Width = 120
             myStackPanelImport6F.Children.Add(myTextBlockMain6F)

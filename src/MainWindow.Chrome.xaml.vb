@@ -35,7 +35,7 @@ Partial Public Class MainWindow
             ImagPlay = New BitmapImage(New System.Uri("./images/Play.png", UriKind.Relative))
             ImagFolderBlue = New BitmapImage(New System.Uri("./images/folderBlue.png", UriKind.Relative))
             ImagFolderOrange = New BitmapImage(New System.Uri("./images/folderOrange.png", UriKind.Relative))
-            ImagFolderUnAvailale = New BitmapImage(New System.Uri("./images/folderNotAvailable.png", UriKind.Relative))
+            ImagFolderUnAvailable = New BitmapImage(New System.Uri("./images/folderNotAvailable.png", UriKind.Relative))
 
             ImagBook = New BitmapImage(New System.Uri("./images/book.png", UriKind.Relative))
             ImagBookShelf = New BitmapImage(New System.Uri("./images/BooksPack.png", UriKind.Relative))
@@ -114,65 +114,65 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Each call advances an eight-step cycle: hidden, name, hidden, mobile, hidden, e-mail,
-    ''' hidden, ID. ids starts as Nothing, which compares equal to 0, so the first call takes the
-    ''' hidden step. The Else branch covers step 7 and any stray value.
+    ''' hidden, ID. tickerStep starts at 0, so the first call takes the hidden step. The Else
+    ''' branch covers step 7 and any stray value.
     ''' </summary>
     Private Sub TickerTimerfx(ByVal sender As Object, ByVal e As EventArgs)
         QRImage.Opacity = 0
 
         ticker.Visibility = Visibility.Visible
 
-        If ids = 0 Then
-            ids += 1
+        If tickerStep = 0 Then
+            tickerStep += 1
             ticker.Visibility = Visibility.Hidden
             ticker.Content = ""
-        ElseIf ids = 1 Then
+        ElseIf tickerStep = 1 Then
             tickerNumber.Foreground = New SolidColorBrush(Colors.White)
             tickerNumber.Opacity = 0.2
             ticker.Content = Mydata("user_name")
-            ids += 1
-        ElseIf ids = 2 Then
-            ids += 1
+            tickerStep += 1
+        ElseIf tickerStep = 2 Then
+            tickerStep += 1
             ticker.Visibility = Visibility.Hidden
             ticker.Content = ""
-        ElseIf ids = 3 Then
+        ElseIf tickerStep = 3 Then
             tickerNumber.Foreground = New SolidColorBrush(Colors.WhiteSmoke)
             tickerNumber.Opacity = 0.15
             ticker.Content = Mydata("user_mobile")
-            ids += 1
-        ElseIf ids = 4 Then
-            ids += 1
+            tickerStep += 1
+        ElseIf tickerStep = 4 Then
+            tickerStep += 1
             ticker.Visibility = Visibility.Hidden
             ticker.Content = ""
-        ElseIf ids = 5 Then
+        ElseIf tickerStep = 5 Then
             tickerNumber.Foreground = New SolidColorBrush(Colors.White)
             tickerNumber.Opacity = 0.2
             ticker.Content = Mydata("user_email")
-            ids += 1
-        ElseIf ids = 6 Then
-            ids += 1
+            tickerStep += 1
+        ElseIf tickerStep = 6 Then
+            tickerStep += 1
             ticker.Visibility = Visibility.Hidden
             ticker.Content = ""
         Else
             tickerNumber.Foreground = New SolidColorBrush(Colors.Black)
             tickerNumber.Opacity = 0.15
             ticker.Content = Mydata("userID")
-            ids = 0
+            tickerStep = 0
 
-            ' qrids counts every call but is checked only at the ID step. Counting from the start
+            ' qrTickCount counts every call but is checked only at the ID step. Counting from the start
             ' it is 7, 15, then 23 at calls 8, 16 and 24, so the QR code first shows on call 24
             ' and, after the reset, every 24 calls. It stays visible for one call, because the
             ' next call sets its opacity back to 0.
-            If qrids >= 18 Then
+            If qrTickCount >= 18 Then
                 QRImage.Opacity = 1
-                qrids = 0
+                qrTickCount = 0
             End If
         End If
 
-        qrids += 1
+        qrTickCount += 1
         ' Rnd returns a value in [0,1), so left runs from 0 to widths. Since left never exceeds
         ' widths, the test always holds and the label moves 150 to the left: widths 1280 gives
-        ' -150 to 1130. Until Window_SizeChanged sets widths it is Nothing, which counts as 0.
+        ' -150 to 1130. Until Window_SizeChanged sets widths it is 0.
         Dim left As Integer = Math.Ceiling(Rnd() * widths)
         If widths > left - 150 Then
             left = left - 150
@@ -271,9 +271,9 @@ Partial Public Class MainWindow
             If gtp > newdoc.PageCount Then
                 gtp = newdoc.PageCount
                 this.Text = gtp
-                newdoc.GoToPage(gtp.ToString.Replace(",", "").Replace(" ", "").Replace(".", "").Trim)
+                newdoc.GoToPage(gtp)
             Else
-                newdoc.GoToPage(gtp.ToString.Replace(",", "").Replace(" ", "").Replace(".", "").Trim)
+                newdoc.GoToPage(gtp)
             End If
         End If
 
@@ -320,7 +320,7 @@ Partial Public Class MainWindow
         Dim activatedProducts As New ActiveProducts
         activatedProducts.Mydata = Mydata
         ' ShowDialog blocks until the dialog closes.
-        Dim result? As Boolean = activatedProducts.ShowDialog
+        activatedProducts.ShowDialog()
     End Sub
 
     Private Sub Menu_Click(sender As Object, e As RoutedEventArgs) Handles showMenu.Click
@@ -459,21 +459,18 @@ Partial Public Class MainWindow
     ''' one opens the backup activation dialog modally.
     ''' </summary>
     Private Sub fxActivateBackup(sender As Object, e As RoutedEventArgs) Handles activateNewProducts.Click
-        Dim this As Button = CType(sender, Button)
         Dim acBackupproduct As New ActivateBackupProduct
         acBackupproduct.Mydata = Mydata
         acBackupproduct.ShowDialog()
     End Sub
 
     Private Sub ProceedtoActivateBackup(sender As Object, e As RoutedEventArgs)
-        Dim this As Button = CType(sender, Button)
         Dim acBackupproduct As New ActivateBackupProduct
         acBackupproduct.Mydata = Mydata
         acBackupproduct.ShowDialog()
     End Sub
 
     Private Sub ProceedtoFreeActivation(sender As Object, e As RoutedEventArgs) Handles activateFreeProducts.Click
-        Dim this As Button = CType(sender, Button)
         Dim act_product As New activateFreeProduct
         act_product.Mydata = Mydata
         act_product.ShowDialog()

@@ -189,14 +189,13 @@ Partial Public Class MainWindow
                                         ' dot, so a file ending in ".ZALDENIX7" is not scanned.
                                         Dim filteredFiles = dirZaldenix.GetFiles().Where(Function(file) extensions.Contains(file.Extension)).ToArray()
 
-                                        ' The metadata block is always read from the last 3 MB (3
-                                        ' * 1024 * 1024 = 3,145,728 bytes) of each file.
-                                        Dim byteCount2 As Integer = (1024 * 1024 * 3) '3MB
+                                        ' The metadata block is always read from the last ChunkSize
+                                        ' bytes (3 MB = 3,145,728 bytes) of each file.
                                         For Each fi In filteredFiles
                                             Try
                                                 Using readAll As FileStream = New FileStream(fi.FullName, FileMode.Open, FileAccess.Read)
 
-                                                    Dim metadataBytes As Byte() = New Byte(byteCount2 - 1) {}
+                                                    Dim metadataBytes As Byte() = New Byte(myClasses.ChunkSize - 1) {}
                                                     ' The seek lands 3,145,728 bytes before the end, so
                                                     ' a file shorter than 3 MB gives a negative offset;
                                                     ' the exception is caught below and that file is
@@ -227,7 +226,6 @@ Partial Public Class MainWindow
 
                                     pap.Foreground = New SolidColorBrush(Colors.DarkSlateBlue)
 
-                                    Dim paptvi As TreeViewItem = pap
                                     Dim spxp As New StackPanel With {
                                         .Orientation = Orientation.Vertical
                                     }
@@ -252,13 +250,13 @@ Partial Public Class MainWindow
 
                                     ' The product row is kept on the node, and the button below
                                     ' carries the same row in its Tag.
-                                    paptvi.Tag = apr
+                                    pap.Tag = apr
                                     sphx.Children.Add(imgx)
                                     sphx.Children.Add(txbp)
                                     spxp.Children.Add(sphx)
 
 
-                                    Dim strFiles As Object = "SELECT  
+                                    Dim strFiles As String = "SELECT  
 	                                                            pf_id,
 	                                                            pf_fID,
 	                                                            pf_pID,
@@ -281,7 +279,7 @@ Partial Public Class MainWindow
                                                             productFiles
                                                         WHERE  pf_uID ='" + SqlValue(Mydata("userID")) + "' AND pf_Act_ID ='" + SqlValue(dr("bp_actID")) + "' AND pf_bID = '" + SqlValue(dr("bp_bID")) + "' AND pf_pID = '" + SqlValue(apr("ap_pID").ToString) + "' AND   pf_available ='1' ORDER BY pf_type DESC, pf_fName ASC ;"
 
-                                    Dim dtp As DataTable = sql.SelectData(CStr(strFiles), sqlcon)
+                                    Dim dtp As DataTable = sql.SelectData(strFiles, sqlcon)
                                     ' A product with no file rows still shows its expiry, type and
                                     ' folder button.
                                     If dtp.Rows.Count > 0 Then
@@ -289,12 +287,11 @@ Partial Public Class MainWindow
                                         For Each ptpr As DataRow In dtp.Rows
                                             Dim defaultInfo As New Dictionary(Of String, Object)
 
-                                            Dim te As New TreeViewItem
-                                            te.Padding = New Thickness(2, 3, 2, 3)
-                                            te.Margin = New Thickness(0, 2, 0, 2)
+                                            Dim tvi As New TreeViewItem
+                                            tvi.Padding = New Thickness(2, 3, 2, 3)
+                                            tvi.Margin = New Thickness(0, 2, 0, 2)
 
-                                            te.Foreground = New SolidColorBrush(Colors.SlateGray)
-                                            Dim tvi As TreeViewItem = te
+                                            tvi.Foreground = New SolidColorBrush(Colors.SlateGray)
                                             Dim spFile As New StackPanel With {
                                                 .Orientation = Orientation.Vertical
                                             }
@@ -389,7 +386,7 @@ Partial Public Class MainWindow
                                             spFile.Children.Add(sph)
                                             tvi.Header = spFile
 
-                                            paptvi.Items.Add(tvi)
+                                            pap.Items.Add(tvi)
                                         Next
 
                                     End If
@@ -434,7 +431,7 @@ Partial Public Class MainWindow
                                         .VerticalAlignment = VerticalAlignment.Center
                                     }
                                     sphp3.Children.Add(txbp)
-                                    Dim androwdir As New Button With {
+                                    Dim folderButton As New Button With {
                                                  .Template = FindResource("ButtonBaseControlTemplate1"),
                                                  .Content = "Attach Folder",
                                                  .BorderThickness = New Thickness(0),
@@ -447,7 +444,6 @@ Partial Public Class MainWindow
                                                  .ToolTip = "Allows you to select the folder where files related to this product are. You must link the folder before you can play listed files.",
                                                  .Tag = apr
                                              }
-                                    Dim butMe As Button = androwdir
 
 
                                     ' Both branches wire the same click handler; only the label,
@@ -455,22 +451,22 @@ Partial Public Class MainWindow
                                     If apr("ap_Folder").ToString.Trim.Length > 0 Then
                                         txbp.Text = " Folder  " & shortName(apr("ap_Folder"), 30)
                                         txbp.ToolTip = apr("ap_Folder")
-                                        butMe.Content = "Change"
-                                        butMe.ToolTip = "Click to change folder location."
-                                        butMe.Background = New SolidColorBrush(Colors.Transparent)
-                                        butMe.Foreground = New SolidColorBrush(Colors.SlateGray)
-                                        AddHandler butMe.Click, AddressOf addFolderPaidProduct
+                                        folderButton.Content = "Change"
+                                        folderButton.ToolTip = "Click to change folder location."
+                                        folderButton.Background = New SolidColorBrush(Colors.Transparent)
+                                        folderButton.Foreground = New SolidColorBrush(Colors.SlateGray)
+                                        AddHandler folderButton.Click, AddressOf addFolderPaidProduct
                                     Else
                                         txbp.Text = " No folder connected to product."
-                                        butMe.Content = "Attach folder"
-                                        butMe.ToolTip = "Click to change folder location."
-                                        AddHandler butMe.Click, AddressOf addFolderPaidProduct
+                                        folderButton.Content = "Attach folder"
+                                        folderButton.ToolTip = "Click to change folder location."
+                                        AddHandler folderButton.Click, AddressOf addFolderPaidProduct
 
                                     End If
-                                    sphp3.Children.Add(butMe)
+                                    sphp3.Children.Add(folderButton)
                                     spxp.Children.Add(sphp3)
                                     pap.Header = spxp
-                                    nTVI.Items.Add(paptvi)
+                                    nTVI.Items.Add(pap)
 
                                 Next
 

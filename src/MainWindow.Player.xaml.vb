@@ -370,8 +370,8 @@ Partial Public Class MainWindow
 
     Private Sub MyPlayer_MouseLeftButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles myPlayer.MouseLeftButtonDown
         ' RestoreBounds is captured only on the first click and kept for later.
-        If restorBounnds Is Nothing Then
-            restorBounnds = Me.RestoreBounds
+        If savedRestoreBounds Is Nothing Then
+            savedRestoreBounds = Me.RestoreBounds
         End If
         Dim clickcount As Integer
         clickcount = e.ClickCount

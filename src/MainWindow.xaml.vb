@@ -47,7 +47,7 @@ Partial Public Class MainWindow
     Private ImagPlay As BitmapImage
     Private ImagFolderBlue As BitmapImage
     Private ImagFolderOrange As BitmapImage
-    Private ImagFolderUnAvailale As BitmapImage
+    Private ImagFolderUnAvailable As BitmapImage
     Private ImagBook As BitmapImage
     Private ImagBookShelf As BitmapImage
     Private ImagClass As BitmapImage
@@ -67,8 +67,8 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' These Object fields start as a boxed Integer 0, and later assignments may hold another type.
     ''' </summary>
-    Dim ids As Object = 0
-    Dim qrids As Object = 0
+    Dim tickerStep As Object = 0
+    Dim qrTickCount As Object = 0
     Dim heights As Object = 0
     Dim widths As Object = 0
 
@@ -132,7 +132,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Nothing here means no bounds have been saved yet to restore to.
     ''' </summary>
-    Dim restorBounnds As Object = Nothing
+    Dim savedRestoreBounds As Object = Nothing
     Dim loadBookmark As Object = 0
 
     Public Sub New()
@@ -142,9 +142,9 @@ Partial Public Class MainWindow
         ' change once the window has been shown. Setting both here in the constructor keeps them
         ' ahead of the first Show.
         Me.AllowsTransparency = True
-        ' InitializeComponent must run first, because mainConatianer stays Nothing until the
+        ' InitializeComponent must run first, because mainContainer stays Nothing until the
         ' generated connector assigns it.
-        mainConatianer.Margin = New System.Windows.Thickness(0, 10, 0, 0)
+        mainContainer.Margin = New System.Windows.Thickness(0, 10, 0, 0)
     End Sub
 
 End Class

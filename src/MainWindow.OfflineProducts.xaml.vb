@@ -277,7 +277,7 @@ Partial Public Class MainWindow
                 ' its trailer, as the video path uses it.
                 dw.Open_xps_docs(dataGri.Tag("__filePath"), CStr(dT.Rows(0).Item("ap_pKey")), "--")
                 ' The page bar pages through the viewer of the tab now shown.
-                If dw.myTabs.SelectedItem IsNot Nothing Then newdoc = CType(CType(dw.myTabs.SelectedItem, TabItem).Content, DocViewer)
+                If dw.myTabs.SelectedItem IsNot Nothing Then newdoc = CType(CType(dw.myTabs.SelectedItem, TabItem).Content, DocumentViewer)
                 dataGri.IsEnabled = True
             End If
 

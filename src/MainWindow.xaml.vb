@@ -37,7 +37,7 @@ Partial Public Class MainWindow
     ''' hidden or disposed.
     ''' </summary>
     Dim notifyIcon1 As New NotifyIcon
-    Dim newdoc As New DocViewer
+    Dim newdoc As New DocumentViewer
 
     Dim sql As New sqlite
 

@@ -35,7 +35,7 @@ Public Class sjDocumentViewer
             PackageStore.AddPackage(packUri, xpsPackage)
             Dim xpsDoc As New XpsDocument(xpsPackage, CompressionOption.NotCompressed, packName)
 
-            Dim viewer As New DocViewer With {.Document = xpsDoc.GetFixedDocumentSequence()}
+            Dim viewer As New DocumentViewer With {.Document = xpsDoc.GetFixedDocumentSequence()}
             Dim closeTab As New Button With {.Content = "x", .Margin = New Thickness(6, 0, 0, 0), .Padding = New Thickness(3, 0, 3, 0), .BorderThickness = New Thickness(0), .Background = Brushes.Transparent}
             Dim header As New StackPanel With {.Orientation = Orientation.Horizontal}
             header.Children.Add(New TextBlock With {.Text = System.IO.Path.GetFileNameWithoutExtension(path)})

@@ -1,3 +1,0 @@
-Public Class DocViewer
-    Inherits System.Windows.Controls.DocumentViewer
-End Class

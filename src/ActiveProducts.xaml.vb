@@ -114,8 +114,7 @@ Partial Public Class ActiveProducts
                     newrow.remButton = a("productCode")
                     newrow.Created = a("created")
                     newrow.ImageFile = Nothing
-                    Dim fullrow = newrow
-                    gridActiveProducts.Items.Add(fullrow)
+                    gridActiveProducts.Items.Add(newrow)
                     counter += 1
                 Next
             End If
@@ -142,13 +141,12 @@ Partial Public Class ActiveProducts
             img.Source = imgSource
             img.Width = 16
             img.Margin = New Thickness(1, 0, 1, 0)
-            Dim _img = img
 
-            Dim btn As New TextBlock With {.Padding = New Thickness(1), .FontSize = 14}
-            btn.Text = tbText
+            Dim label As New TextBlock With {.Padding = New Thickness(1), .FontSize = 14}
+            label.Text = tbText
 
-            item.Children.Add(_img)
-            item.Children.Add(btn)
+            item.Children.Add(img)
+            item.Children.Add(label)
             If buttonData IsNot Nothing Then
                 item.Children.Add(buttonData)
             End If
@@ -160,8 +158,7 @@ Partial Public Class ActiveProducts
                 img.Width = 60
                 img.VerticalAlignment = VerticalAlignment.Center
                 img.Margin = New Thickness(5, 0, 2, 0)
-                Dim _imgs = img
-                item.Children.Add(_imgs)
+                item.Children.Add(img)
             End If
 
         Catch ex As Exception

@@ -45,36 +45,36 @@ Public Class ProductItemList
         sql.CreateNewTable(srp, "CREATE TABLE IF NOT EXISTS topUpViewRequests (rUserID VARCHAR(20), rActID VARCHAR(20), rLectAsk TEXT, rLectAskViews VARCHAR(10), rCreated VARCHAR(20), rLectGiven TEXT, rLectGivenViews VARCHAR(10), rApproved INTEGER NOT NULL DEFAULT 0, rAvailed INTEGER NOT NULL DEFAULT 0, rUid VARCHAR(40));")
         Dim uniqueT As String = DateTime.Now.Ticks.ToString()
         Dim getData As String = "SELECT rUserID ,rActID ,rLectAsk ,rLectAskViews,rCreated,rLectGiven, rLectGivenViews,rApproved, rAvailed, rUid FROM topUpViewRequests WHERE rUserID = '" + Mydata.Item("_user_id").ToString() + "' ;"
-        Dim rusert As DataTable = sql.SelectData(getData, srp)
-        Dim [cint] As Integer = 0
+        Dim requests As DataTable = sql.SelectData(getData, srp)
+        Dim requestNumber As Integer = 0
 
         srp = sql.CreateConnection(Mydata.Item("_user_id").ToString() + "_" + mydataRow.Item("productCode").ToString(), Nothing)
-        If (rusert.Rows.Count > 0) Then
+        If (requests.Rows.Count > 0) Then
             listActiveRequest.Items.Clear()
-            For Each row In rusert.Rows
+            For Each row In requests.Rows
                 Dim lectures As Dictionary(Of String, Object) = myClasses.jsonToDictionary(row("rLectAsk"))
-                Dim cinta As Integer = 0
-                Dim itmss As String = ""
+                Dim foundCount As Integer = 0
+                Dim fileIds As String = ""
                 For Each lec As KeyValuePair(Of String, Object) In lectures
                     Dim getln As String = "SELECT  lProductID, lUserID,lActID, lFileID, lVideoDuration, lFileName, lMachineID ,lPlayCount, lAvailableViews, lPlayExtension, lSequence , lUpdated, lAvail, lType FROM productLectures WHERE lFileID = '" + lec.Value.ToString().Trim() & "' AND lAvail = 1 AND lUserID = '" + Mydata.Item("_user_id") + "' LIMIT 1 ;"
                     Dim lectt As DataTable = sql.SelectData(getln, srp)
                     If lectt.Rows.Count > 0 Then
                         For Each lct As Object In lectt.Rows
                             Dim sele As New ListViewItem()
-                            If cinta > 0 Then
-                                itmss = itmss + ", " + lct.item("lFileID").ToString()
+                            If foundCount > 0 Then
+                                fileIds = fileIds + ", " + lct.item("lFileID").ToString()
                             Else
-                                itmss = lct.item("lFileID").ToString()
+                                fileIds = lct.item("lFileID").ToString()
                             End If
-                            cinta += 1
+                            foundCount += 1
                         Next
                     End If
                 Next
-                If cinta > 0 Then
-                    [cint] += 1
+                If foundCount > 0 Then
+                    requestNumber += 1
                     Dim add As New requestItems()
-                    add.SN = [cint]
-                    add.reqLectures = itmss
+                    add.SN = requestNumber
+                    add.reqLectures = fileIds
                     add.reqViews = row.Item("rLectAskViews")
                     add.reqDate = row.Item("rCreated")
                     add.givenLectures = row.Item("rLectGiven")
@@ -84,14 +84,13 @@ Public Class ProductItemList
                     add.availedDate = row.Item("rAvailed")
                     add.buttonRequest = row.Item("rUid")
                     add.buttonRequestEnabled = If(row.Item("rAvailed"), False, True)
-                    Dim emg As requestItems = add
-                    listActiveRequest.Items.Add(emg)
+                    listActiveRequest.Items.Add(add)
                 End If
             Next
         End If
     End Sub
 
-    Private Sub listFill(Optional ByVal chekd As Boolean = False)
+    Private Sub listFill(Optional ByVal checkAll As Boolean = False)
         Dim getData As String = "SELECT [productID],[productName],[productCode],[productActID],[productUserID],[productPath],[isExpanded],[productAuthor] ,[isExpired],[created] FROM productUsage WHERE productActID = '" + mydataRow.Item("productActID").ToString() + "' AND productCode = '" + mydataRow.Item("productCode").ToString() + "' AND productUserID = '" & Mydata.Item("_user_id") & "' LIMIT 1 ;"
         Dim rcon As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
         Dim pds As DataTable = sql.SelectData(getData, rcon)
@@ -123,9 +122,8 @@ Public Class ProductItemList
                 selec.Type = If(ct.Item("lType") = 0, ImagFiles, ImagFileVideo)
                 selec.Updated = ct.Item("lProductID")
                 selec.Select_Item = ct.Item("lFileID")
-                selec.itemChecked = (chekd)
-                Dim aps As showItems = selec
-                listActiveProducts.Items.Add(aps)
+                selec.itemChecked = (checkAll)
+                listActiveProducts.Items.Add(selec)
 
             Next
         End If
@@ -294,7 +292,7 @@ Public Class ProductItemList
             End If
             Dim srp As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id").ToString() + "_log", Nothing)
             Dim getRequest As String = "SELECT rUserID ,rLectAsk ,rLectAskViews,rCreated,rLectGiven,rLectGivenViews,rApproved, rAvailed, rUid FROM topUpViewRequests WHERE rUserID = '" + Mydata.Item("_user_id").ToString() + "' AND rUid = '" + btn.Tag.ToString() + "' ;"
-            Dim rusert As DataTable = sql.SelectData(getRequest, srp)
+            Dim requests As DataTable = sql.SelectData(getRequest, srp)
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString())
             erroMessage.Text = ""

@@ -29,9 +29,7 @@ Public Class ResendEmail
                     Dic.Add("zaldenix_display_name_string", "_")
                     Dic.Add("zaldenix_location", "-")
                     Dim response = Await myClasses.Zaldenix_docs_verify(Dic)
-                    Dim httpstring As String = response
-                    Dim result = New Dictionary(Of String, String)
-                    result = myClasses.Split_me2(httpstring.ToString, ",", ":")
+                    Dim result = myClasses.Split_me2(response, ",", ":")
                     ' A reply lacking a "code" or "errormsg" key throws, and the Catch tells the
                     ' user that the resend failed.
                     If result("code") = 200 Then

@@ -41,7 +41,7 @@ Public Module myClasses
     ''' Process names the watcher in Application leaves alone: the app itself, the processes it
     ''' starts and the Windows processes a session needs.
     ''' </summary>
-    Public ReadOnly ristrictedProcesses As New List(Of String) From {
+    Public ReadOnly allowedProcesses As New List(Of String) From {
         "renroRio.exe", "cmd.exe", "taskkill.exe", "ipconfig.exe", "DisplaySwitch.exe", "conhost.exe",
         "System", "Idle", "Registry", "smss.exe", "csrss.exe", "wininit.exe", "winlogon.exe", "services.exe",
         "lsass.exe", "lsm.exe", "svchost.exe", "dwm.exe", "explorer.exe", "taskhost.exe", "taskhostw.exe",

@@ -32,8 +32,8 @@ Partial Public Class MainWindow
             Dim myobj As DataRow = CType(tags(1), DataRow)
             Dim obj2 As DataRow = CType(tags(3), DataRow)
             ' The database name is built as userID_productCode plus "BBM". The first item of each
-            ' close tag at 107 and 146 must be built the same way, so every entry names the
-            ' database it came from.
+            ' close tag (here and in submitComment_Click) must be built the same way, so every
+            ' entry names the database it came from.
             Dim bookMark As System.Data.SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & myobj("productCode").ToString() & "BBM", Nothing)
 
             ' Single quotes are doubled so the values stay inside their SQL string literals.
@@ -74,7 +74,7 @@ Partial Public Class MainWindow
                 ' The tag must have the same four-item shape that loadComment receives, with
                 ' DataRows at 1 and 3.
                 Dim obj As List(Of Object) = CType(submitComment.Tag, List(Of Object))
-                Dim commentTS As String = commentBox.Text.ToString
+                Dim commentText As String = commentBox.Text
                 ' Duration() gives the absolute position, and ToString writes it as
                 ' hh:mm:ss.fffffff. For example, 65.5 seconds becomes "00:01:05.5000000". The same
                 ' text is stored as both bPageNum and bTimestamp.
@@ -92,7 +92,7 @@ Partial Public Class MainWindow
                 ' The insert is sent without the UI waiting for it. The entry is added to the list
                 ' whether or not the send succeeds.
                 System.Threading.Tasks.Task.Run(Sub()
-                                             sendRequestAsync("INSERT INTO productBookMark (bProductID , bUserID , bFileID , bPageNum , bCommentText, bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp ) VALUES ('" & obj1.Item("ProductCode").ToString().Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & obj2.Item("lFileID").ToString().Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' , '" & commentTS.Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & location.Replace("'", "''") & "' , 1 , '" & uploadT.Replace("'", "''") & "' , '" & uploadID.Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' ); ", "bookmark")
+                                             runBookmarkStatement("INSERT INTO productBookMark (bProductID , bUserID , bFileID , bPageNum , bCommentText, bBookmarkBy , bLocation , bAvail , bUploadTimestamp , bUploadID , bTimestamp ) VALUES ('" & obj1.Item("ProductCode").ToString().Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & obj2.Item("lFileID").ToString().Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' , '" & commentText.Replace("'", "''") & "' , '" & Mydata.Item("userID").ToString().Replace("'", "''") & "' , '" & location.Replace("'", "''") & "' , 1 , '" & uploadT.Replace("'", "''") & "' , '" & uploadID.Replace("'", "''") & "' , '" & vidTS.Replace("'", "''") & "' ); ", "bookmark")
                                          End Sub)
                 ' Built in the same database-name and upload-ID form as loadComment, so new and
                 ' loaded entries carry the same tag.
@@ -201,7 +201,7 @@ Partial Public Class MainWindow
     ''' activateFreeProduct does when it is absent. Called from a worker task, so the Tag is read
     ''' on the UI thread. Returns the rows changed.
     ''' </summary>
-    Private Function sendRequestAsync(query As String, requestType As String) As Integer
+    Private Function runBookmarkStatement(query As String, requestType As String) As Integer
         If requestType = "bookmark" Then
             Dim tags As List(Of Object) = Me.Dispatcher.Invoke(Function() submitComment.Tag)
             Dim bookMark As System.Data.SQLite.SQLiteConnection = sql.CreateConnection(Mydata.Item("userID").ToString() & "_" & CType(tags(1), DataRow)("productCode").ToString() & "BBM", Nothing)
@@ -221,7 +221,7 @@ Partial Public Class MainWindow
     ''' <remarks></remarks>
     Private Sub videoSlider_DragDelta(sender As Object, e As DragDeltaEventArgs)
         ' The slider value is in seconds. CInt rounds, so 125.6 shows as "00:02:06".
-        t.ToolTip.Content = New TimeSpan(0, 0, 0, CInt(videoSlider.Value)).ToString()
+        sliderThumb.ToolTip.Content = New TimeSpan(0, 0, 0, CInt(videoSlider.Value)).ToString()
     End Sub
     Private Sub Hyperlink_Click_1(sender As Object, e As RoutedEventArgs)
     End Sub
@@ -277,7 +277,7 @@ Partial Public Class MainWindow
         sender.IsEnabled = False
         Dim objlvl As New Dictionary(Of String, Object)
         ' Int converts the tag text to a number. A tag other than "1" or "0" adds no key, so the
-        ' lookup at 298 throws KeyNotFoundException.
+        ' lookup below throws KeyNotFoundException.
         If Int(sender.Tag.ToString) = 1 Then
             objlvl("1") = myDemoProducts
             btn_loadDemoProducts.Visibility = Visibility.Hidden
@@ -293,7 +293,7 @@ Partial Public Class MainWindow
         sender.IsEnabled = True
     End Sub
 
-    Private Sub f10Btn_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub rewind_mp4_Click(sender As Object, e As RoutedEventArgs)
         Try
             If myPlayer.Source Is Nothing Then
                 Exit Sub
@@ -304,7 +304,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
         End Try
     End Sub
-    Private Sub fb0Btn_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub forward_mp4_Click(sender As Object, e As RoutedEventArgs)
         Try
             If myPlayer.Source Is Nothing Then
                 Exit Sub

@@ -49,13 +49,11 @@ Partial Public Class MainWindow
                 For Each dr As DataRow In dT.Rows
 
                     Dim bTn2 As Button = Nothing
-                    Dim op = 0
                     Dim toolTip = "Please click 'Attach folder' button above to add related file folder to proccess file."
                     ' Directory.Exists returns False for an empty string, so a blank path and a
                     ' missing folder both get the Attach Folder button.
                     If (String.IsNullOrEmpty(dr("productPath").ToString) Or Not Directory.Exists(dr("productPath").ToString)) Then
-                        op = 1
-                        Dim bTn As Button = New Button With {
+                        bTn2 = New Button With {
                      .Height = 24,
                      .MinWidth = 60,
                      .FontSize = 12,
@@ -70,7 +68,6 @@ Partial Public Class MainWindow
                      .ToolTip = "Select location of the folder where files are located",
                      .Tag = dr("productID").ToString
                     }
-                        bTn2 = bTn
 
                         ' The button's Tag holds productID, which attachFolderOfflineProducts uses
                         ' as the key of its UPDATE.
@@ -86,16 +83,16 @@ Partial Public Class MainWindow
                     ' children.
                     If dr("isExpired") = 1 Then
                         tvi.Foreground = New SolidColorBrush(Colors.Pink)
-                        tvi.IsExpanded = If(dr("isExpanded").ToString = "1", True, False)
+                        tvi.IsExpanded = dr("isExpanded").ToString = "1"
                         ' The orange folder means productPath is empty. A path that is set but
                         ' missing on disk still shows blue.
                         tvi.Header = TreeItemHeader(If(String.IsNullOrEmpty(dr("productPath").ToString), ImagFolderOrange, ImagFolderBlue), "[ EXPIRED ]" & dr("productName").ToString & " - By : " & dr("productAuthor").ToString, bTn2, "The product has expired.", "Expired on : " & dr("productExpiry").ToString, dr("logoPath").ToString)
                     ElseIf dr("isBlocked") = 1 Then
-                        tvi.IsExpanded = If(dr("isExpanded").ToString = "1", True, False)
+                        tvi.IsExpanded = dr("isExpanded").ToString = "1"
 
                         tvi.Header = TreeItemHeader(If(String.IsNullOrEmpty(dr("productPath").ToString), ImagFolderOrange, ImagFolderBlue), "[ BLOCKED ]" & dr("productName").ToString & " - By : " & dr("productAuthor").ToString, bTn2, "Please contact product admin.", "Usage: " & dr("productUsageType").ToString & " | Expiry : " & dr("productExpiry").ToString, Nothing)
                     Else
-                        tvi.IsExpanded = If(dr("isExpanded").ToString = "1", True, False)
+                        tvi.IsExpanded = dr("isExpanded").ToString = "1"
 
                         tvi.Header = TreeItemHeader(If(String.IsNullOrEmpty(dr("productPath").ToString), ImagFolderOrange, ImagFolderBlue), dr("productName").ToString & " - By : " & dr("productAuthor").ToString, bTn2, toolTip, "Usage: " & dr("productUsageType").ToString & " | Expiry : " & dr("productExpiry").ToString, Nothing)
 
@@ -120,11 +117,9 @@ Partial Public Class MainWindow
 
                             For Each vRows In vdT.Rows
                                 Dim bTnView As Button = Nothing
-                                Dim oploaded = 0
                                 If Not Directory.Exists(vRows.Item("lFileName")) Then
-                                    oploaded = 1
                                     ' The Tag holds the whole lecture row, not just its ID.
-                                    Dim bTnV As Button = New Button With {
+                                    bTnView = New Button With {
                                     .MinHeight = 16,
                                     .FontSize = 16,
                                     .FontWeight = FontWeights.SemiBold,
@@ -138,7 +133,6 @@ Partial Public Class MainWindow
                                     .ToolTip = "Click to open the file : " & vRows.Item("lFileID").ToString,
                                     .Tag = vRows
                                 }
-                                    bTnView = bTnV
 
                                     If vRows.Item("lType") = 0 Then
                                         AddHandler bTnView.Click, AddressOf openFileOfflineProducts
@@ -287,16 +281,15 @@ Partial Public Class MainWindow
 
     End Sub
     Private Sub attachFolderOfflineProducts(sender As Object, e As RoutedEventArgs)
-        Dim dataGrid As Button = sender
+        Dim attachButton As Button = sender
 
         Dim linkData As New Dictionary(Of String, String)
-        Dim filesDownloaded = My.Settings.defaultFolderPath
-        linkData("link") = filesDownloaded
+        linkData("link") = My.Settings.defaultFolderPath
 
 
         Dim fb As System.Windows.Forms.FolderBrowserDialog = New System.Windows.Forms.FolderBrowserDialog()
         ' The Tag shown here is the productID set on the Attach Folder button.
-        fb.Description = "Select Folder containing document or video files files for : " & vbTab & " '" & dataGrid.Tag.ToString & "'"
+        fb.Description = "Select Folder containing document or video files files for : " & vbTab & " '" & attachButton.Tag.ToString & "'"
         fb.ShowNewFolderButton = True
         Dim dialogResult As System.Windows.Forms.DialogResult = fb.ShowDialog()
         If dialogResult = System.Windows.Forms.DialogResult.OK Then
@@ -309,7 +302,7 @@ Partial Public Class MainWindow
                 Dim dirInfo As New DirectoryInfo(Path.Combine(localAppData, "renmeLia_PDF"))
                 ' The stored path is keyed by productID, so the tree picks it up the next time it
                 ' loads.
-                Dim dQuery As String = "UPDATE productUsage Set productPath = '" & EscapeSqlText(fb.SelectedPath) & "'  WHERE productID='" & EscapeSqlText(dataGrid.Tag) & "'"
+                Dim dQuery As String = "UPDATE productUsage Set productPath = '" & EscapeSqlText(fb.SelectedPath) & "'  WHERE productID='" & EscapeSqlText(attachButton.Tag) & "'"
                 Dim cnn As SQLiteConnection = sql.CreateConnection(Mydata("userID") & "ZA", Nothing)
                 Dim imp As Integer = sql.updateQuery(cnn, dQuery, True)
 
@@ -337,8 +330,7 @@ Partial Public Class MainWindow
         If len = 0 Then
             Return n
         End If
-        Dim fn As String = If(n.Length > len, n.Substring(0, len) + " ...", n)
-        Return fn
+        Return If(n.Length > len, n.Substring(0, len) + " ...", n)
     End Function
 
 

@@ -96,8 +96,8 @@ Partial Public Class MainWindow
 
                 AddHandler timerSlider.Tick, AddressOf TimerSliderTick
 
-                ' deductTicker is Shared and is Nothing on the first open. The empty Catch absorbs
-                ' the exception that RemoveHandler then raises.
+                ' deductTicker is Shared and starts as a timer with no handler, so on the first
+                ' open RemoveHandler has nothing to remove.
                 Try
                     RemoveHandler deductTicker.Tick, AddressOf deductView
                 Catch ex As Exception
@@ -315,24 +315,23 @@ Partial Public Class MainWindow
     Private Sub VideoSlider_DragStarted(sender As Object, e As Primitives.DragStartedEventArgs)
         videoSeekerChange = False
         ' The thumb is captured on the first drag and reused afterwards for its tooltip.
-        If t Is Nothing Then
-            t = e.OriginalSource
+        If sliderThumb Is Nothing Then
+            sliderThumb = e.OriginalSource
         End If
 
 
         progressBar.Height = 10
         ' The Double slider value rounds to whole seconds. For example, 125.6 shows as 00:02:06.
-        t.ToolTip.Content = New TimeSpan(0, 0, 0, videoSlider.Value).ToString()
+        sliderThumb.ToolTip.Content = New TimeSpan(0, 0, 0, videoSlider.Value).ToString()
 
     End Sub
     Private Sub VideoSlider_DragCompleted(sender As Object, e As Primitives.DragCompletedEventArgs)
 
-        Dim Timespan As New TimeSpan(0, 0, 0, videoSlider.Value)
-        myPlayer.Position = Timespan
+        myPlayer.Position = New TimeSpan(0, 0, 0, videoSlider.Value)
         videoSeekerChange = True
         progressBar.Height = 6
     End Sub
-    Private Sub DockPanel_MouseLeave(sender As Object, e As Input.MouseEventArgs)
+    Private Sub DocPlayItems_MouseLeave(sender As Object, e As Input.MouseEventArgs)
         docPlayItems.Opacity = 0.6
     End Sub
     Private Sub DocPlayItems_MouseEnter(sender As Object, e As Input.MouseEventArgs) Handles docPlayItems.MouseEnter
@@ -348,15 +347,14 @@ Partial Public Class MainWindow
             Me.WindowState = WindowState.Maximized
         End If
     End Sub
-    Private Sub Slider_DragStarted(sender As Object, e As Input.MouseButtonEventArgs) Handles videoSlider.MouseLeftButtonDown
+    Private Sub VideoSlider_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles videoSlider.MouseLeftButtonDown
         videoSeekerChange = False
         ' Playback pauses on mouse down so the position does not move while the thumb is dragged.
         ' Mouse up seeks but does not resume.
         myPlayer.Pause()
     End Sub
-    Private Sub Slider_DragCompleted(sender As Object, e As Input.MouseButtonEventArgs) Handles videoSlider.MouseLeftButtonUp
-        Dim Timespan As New TimeSpan(0, 0, 0, videoSlider.Value)
-        myPlayer.Position = Timespan
+    Private Sub VideoSlider_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs) Handles videoSlider.MouseLeftButtonUp
+        myPlayer.Position = New TimeSpan(0, 0, 0, videoSlider.Value)
         videoSeekerChange = True
     End Sub
     Private Sub Image_MouseLeave(sender As Object, e As Input.MouseEventArgs)
@@ -373,9 +371,7 @@ Partial Public Class MainWindow
         If savedRestoreBounds Is Nothing Then
             savedRestoreBounds = Me.RestoreBounds
         End If
-        Dim clickcount As Integer
-        clickcount = e.ClickCount
-        If clickcount = 2 Then
+        If e.ClickCount = 2 Then
 
 
             If docPlayItems.Visibility = Visibility.Visible Then

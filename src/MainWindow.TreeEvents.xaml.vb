@@ -5,16 +5,6 @@ Imports System.Windows.Documents
 Partial Public Class MainWindow
     Inherits Window
 
-    ' Calling the Menu structure of our app
-
-    ' file buttons
-
-    'for current active items area (file button and tree)
-
-    ' to write user messages
-
-    '   sliding image variables
-
     ''' <summary>
     ''' Opens the portal in the user's browser.
     ''' </summary>

@@ -42,7 +42,7 @@ Partial Public Class MainWindow
     Dim sql As New sqlite
 
     ' Global Declararions
-    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData).ToString() & "\" & myClasses.folPath & "\"
+    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & myClasses.folPath & "\"
 
     Private ImagPlay As BitmapImage
     Private ImagFolderBlue As BitmapImage
@@ -125,7 +125,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Dim videoSeekerChange As Boolean = True
 
-    Dim t As Primitives.Thumb = Nothing
+    Dim sliderThumb As Primitives.Thumb = Nothing
 
     Dim windowSize As Object
 

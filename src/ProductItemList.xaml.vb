@@ -196,7 +196,7 @@ Public Class ProductItemList
 
             Dim ss As ComboBoxItem = reqViews.SelectedItem
             Dim selReqView As String = ss.Content.ToString()
-            erroMessage.Text = "Please wait sending request..."
+            errorMessage.Text = "Please wait sending request..."
             Dim srp As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id").ToString() + "_log", Nothing)
             Dim uniqueT As String = Mydata.Item("_user_id").ToString() + "_" + DateTime.Now.Ticks.ToString()
             Dim addR As Object = "INSERT INTO topUpViewRequests (rUserID , rActID ,rLectAsk ,rLectAskViews,rCreated,rLectGiven, rLectGivenViews,rApproved, rAvailed, rUid) VALUES ('" + Mydata.Item("_user_id").ToString() + "','" & mydataRow.Item("productActID") & "','" & sendingLec & "','" & selReqView & "','" & DateTime.Now.Date.ToShortDateString() & "' ,'','' ,'','','" & uniqueT & "');"
@@ -216,7 +216,7 @@ Public Class ProductItemList
                     If (sysinfor(0)) Then
                         conx = Await myClasses.Zaldenix_doc_request_view(bds)
                         Dim reply As Dictionary(Of String, Object) = myClasses.jsonToDictionary(conx)
-                        erroMessage.Text = ""
+                        errorMessage.Text = ""
                         If reply.Item("code") = 200 Then
                             MessageBox.Show("Request sent successfully")
                         Else
@@ -234,7 +234,7 @@ Public Class ProductItemList
             End If
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString())
-            erroMessage.Text = ""
+            errorMessage.Text = ""
             MessageBox.Show("Request failed.Please try again.")
         End Try
         reqSend.IsEnabled = True
@@ -247,24 +247,24 @@ Public Class ProductItemList
             Dim ss As New Dictionary(Of String, String)
             ss.Add("zaldenix_regID", Trim(Mydata.Item("_user_id")).ToString())
             ss.Add("zaldenix_reqsID", btn.Tag.ToString())
-            erroMessage.Text = "Checking internet connectivity"
+            errorMessage.Text = "Checking internet connectivity"
             Dim conx As String = ""
             Dim sysinfor As String() = myClasses.GetWifiMac()
 
             If (sysinfor(0)) Then
-                erroMessage.Text = "Connected.. getting data you requested"
+                errorMessage.Text = "Connected.. getting data you requested"
                 conx = Await myClasses.getViewsUpdateFetch(ss)
-                erroMessage.Text = "Got your data.. processing.."
+                errorMessage.Text = "Got your data.. processing.."
                 Dim retur As Dictionary(Of String, Object) = myClasses.jsonToDictionary(conx)
                 If (retur.Item("code") = 200) Then
                     Dim newRow As Object = retur.Item("data")
-                    erroMessage.Text = "Updating database ... please wait.."
+                    errorMessage.Text = "Updating database ... please wait.."
                     Dim getData As String = "SELECT [productCode] FROM productUsage WHERE productID = '" + sqlText(newRow("rProduct_ID").ToString()) + "' AND productActID = '" + sqlText(newRow("rActID").ToString()) + "' AND productUserID = '" & Mydata.Item("_user_id") & "' ORDER BY _rowid_ DESC LIMIT 1 ;"
                     Dim rcon As SQLiteConnection = sql.CreateConnection(Mydata.Item("_user_id") & "ZA", Nothing)
                     Dim pds As DataTable = sql.SelectData(getData, rcon)
                     If (pds.Rows.Count > 0) Then
                         For Each prd In pds.Rows
-                            erroMessage.Text = "Updating database ... please wait.. almost done."
+                            errorMessage.Text = "Updating database ... please wait.. almost done."
                             rcon = sql.CreateConnection(Mydata.Item("_user_id").ToString() + "_log", Nothing)
 
                             Dim addR As Object = "UPDATE topUpViewRequests SET rLectGivenViews = '" & sqlText(newRow("rLectGivenViews")) & "',rLectGiven = '" & sqlText(newRow("rLectGiven")) & "',rApproved ='1', rAvailed = '1'  WHERE rUserID = '" & Mydata.Item("_user_id").ToString() & "' AND rUid = '" & btn.Tag.ToString() & "' ;"
@@ -275,7 +275,7 @@ Public Class ProductItemList
                                 Dim updateQuery As String = "UPDATE productLectures SET lPlayExtension = '" & sqlText(newRow("rLectGivenViews")) & "'  WHERE  lUserID = '" & Mydata.Item("_user_id").ToString() & "' AND lFileID = '" & sqlText(uss.ToString()) & ("' AND lAvail = 1 AND lProductID = '" + sqlText(newRow("rProduct_ID").ToString()) + "' ;")
                                 Dim addRg As Integer = sql.updateQuery(rcon, updateQuery, False)
                             Next
-                            erroMessage.Text = "Update Done."
+                            errorMessage.Text = "Update Done."
 
                         Next
                         Console.WriteLine(newRow("rLectGiven"))
@@ -283,10 +283,10 @@ Public Class ProductItemList
                     MessageBox.Show(retur.Item("errormsg"))
                     SentRequests()
                 Else
-                    erroMessage.Text = retur.Item("errormsg")
+                    errorMessage.Text = retur.Item("errormsg")
                     MessageBox.Show(retur.Item("errormsg"))
                 End If
-                erroMessage.Text = ""
+                errorMessage.Text = ""
             Else
                 MessageBox.Show("Please connect to internet.")
             End If
@@ -295,7 +295,7 @@ Public Class ProductItemList
             Dim requests As DataTable = sql.SelectData(getRequest, srp)
         Catch ex As Exception
             Console.WriteLine(System.Reflection.MethodBase.GetCurrentMethod().Name.ToLower().Replace("_", " ") + " : " + ex.ToString())
-            erroMessage.Text = ""
+            errorMessage.Text = ""
             MessageBox.Show("Request check failed.Please try again.")
         End Try
 

@@ -9,6 +9,7 @@ Imports Xunit
 ''' Server calls of the start and activation paths, each posted through myClasses to the vendor
 ''' server stand-in (stubs/server) listening on a free port of 127.0.0.1.
 ''' </summary>
+<Collection("default database")>
 Public Class ServerTests
     Implements IDisposable
 

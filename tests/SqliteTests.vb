@@ -3,7 +3,11 @@ Imports System.Text
 Imports renroRio
 Imports Xunit
 
-''' <summary>The data layer on an encrypted per-user file.</summary>
+''' <summary>
+''' The data layer on an encrypted per-user file. Shares a collection with ServerTests, so the
+''' two never create the default database file at the same time.
+''' </summary>
+<Collection("default database")>
 Public Class SqliteTests
 
     <Fact>

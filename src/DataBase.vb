@@ -8,8 +8,8 @@ Public Class DataBase
     ''' </summary>
     Private Sub checkDBExists()
         Try
-            Dim prorgamData = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
-            Dim path As String = System.IO.Path.Combine(prorgamData, "renmeLia_PDF")
+            Dim localAppData = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
+            Dim path As String = System.IO.Path.Combine(localAppData, "renmeLia_PDF")
 
             If Not System.IO.Directory.Exists(path) Then
                 IO.Directory.CreateDirectory(path)
@@ -19,8 +19,7 @@ Public Class DataBase
             Dim userLocation = IO.Path.Combine(path, "renmeLiaPdfDB.mdf")
 
             If Not IO.File.Exists(userLocation) Then
-                Dim mydocument = mdfLocation
-                IO.File.Copy(mydocument, userLocation, True)
+                IO.File.Copy(mdfLocation, userLocation, True)
             End If
 
             My.Settings.newConnectionString = "Data Source=(LocalDB)\MSSQLLocalDB;AttachDbFilename=" & userLocation & ";Integrated Security=True;uid=sa;pwd=;Connect Timeout=30"
@@ -37,12 +36,12 @@ Public Class DataBase
     ''' only if it is absent.
     ''' </summary>
     Function Create_file(file_Name As String) As String
-        Dim prorgamData As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
-        If Not (IO.Directory.Exists(prorgamData & "\renmeLia_PDF\")) Then
-            IO.Directory.CreateDirectory(prorgamData & "\renmeLia_PDF\")
+        Dim localAppData As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
+        If Not (IO.Directory.Exists(localAppData & "\renmeLia_PDF\")) Then
+            IO.Directory.CreateDirectory(localAppData & "\renmeLia_PDF\")
         End If
 
-        Dim db_name As String = prorgamData & "\renmeLia_PDF\" & file_Name & ".sjdb"
+        Dim db_name As String = localAppData & "\renmeLia_PDF\" & file_Name & ".sjdb"
         If Not (IO.File.Exists(db_name)) Then
             Dim file As IO.FileStream = IO.File.Create(db_name)
             ' Releases the handle at once so later reads can open the new file.
@@ -55,8 +54,8 @@ Public Class DataBase
     ''' A table is a .sjdb file of that name; only its presence is checked.
     ''' </summary>
     Private Function table_exists(table_Name As String) As Boolean
-        Dim prorgamData As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
-        Dim db_name As String = prorgamData & "\renmeLia_PDF\" & table_Name & ".sjdb"
+        Dim localAppData As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
+        Dim db_name As String = localAppData & "\renmeLia_PDF\" & table_Name & ".sjdb"
         If Not (IO.File.Exists(db_name)) Then
             Return False
         End If
@@ -71,7 +70,6 @@ Public Class DataBase
     Function Query_db(query_string As String) As Array
         Dim query_to_List() As String = System.Text.RegularExpressions.Regex.Replace(query_string.Trim(), " {2,}", " ").Split(New Char() {" "c}, 2)
 
-        Dim result As Array = Nothing
         Select Case query_to_List(0).ToUpper
             Case "SELECT"
                 Return Select_fx(query_to_List)
@@ -87,7 +85,7 @@ Public Class DataBase
     ''' Returns the SHA-512 digest as 128 uppercase hex characters (64 bytes), or Nothing if the
     ''' file cannot be read.
     ''' </summary>
-    Public Function hashMD5(filePath As String)
+    Public Function hashSHA512(filePath As String)
         Try
             Dim hasher As New System.Security.Cryptography.SHA512CryptoServiceProvider()
             ' FileShare.Read lets other readers keep the file open while it is hashed.
@@ -101,9 +99,7 @@ Public Class DataBase
                 ' X2 keeps every byte two digits wide, e.g. 10 becomes "0A".
                 sb.Append(String.Format("{0:X2}", b))
             Next
-            Dim xh As String = sb.ToString()
-
-            Return xh
+            Return sb.ToString()
         Catch ex As Exception
             Console.WriteLine(ex.ToString())
         End Try
@@ -142,8 +138,8 @@ Public Class DataBase
 
                 'check if command has a LIMIT clause
                 Dim post_limit As String() = If(pre_where.Length > 1, pre_where(1), "").Trim().Split(New String() {"LIMIT"}, 2, StringSplitOptions.None)
-                Dim results_num As String = post_limit(0).Trim()
-                Dim post_where_cols As String() = results_num.Split(New Char() {","c})
+                Dim where_clause As String = post_limit(0).Trim()
+                Dim post_where_cols As String() = where_clause.Split(New Char() {","c})
 
                 Dim indexes2(post_where_cols.Length - 1) As Integer
                 Dim index2 As Integer = 0
@@ -195,8 +191,6 @@ Public Class DataBase
         If String.IsNullOrEmpty(My.Settings.newConnectionString) Then
             checkDBExists()
         End If
-        Dim connectionString As String
-        connectionString = ""
         ' The builder parses the saved string, so a malformed one throws here before connecting.
         Dim conStrBuilder As New SqlConnectionStringBuilder(My.Settings.newConnectionString)
         Dim conn As New SqlClient.SqlConnection(conStrBuilder.ConnectionString)

@@ -4,7 +4,7 @@ Imports System.Reflection
 
 Class sqlite
     Dim sqlite_conn As SQLiteConnection = Nothing
-    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData).ToString
+    Dim localAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
 
     ''' <summary>
     ''' Entry point: opens the default database and makes sure every table exists before anything
@@ -31,7 +31,7 @@ Class sqlite
                        ' or more.
                        While True
                            ' creates a IPConfig console process object
-                           Using ipconfigerr As New Process
+                           Using ipconfigProcess As New Process
                                Dim ipconfigStartInfo As New ProcessStartInfo
                                ipconfigStartInfo.CreateNoWindow = True ' Hides the Console window so a user won't see the process
                                ipconfigStartInfo.WindowStyle = ProcessWindowStyle.Hidden
@@ -54,10 +54,10 @@ Class sqlite
                                    ipconfigStartInfo.Arguments = "/renew"
                                End If
                                Console.WriteLine(ipconfigStartInfo.Arguments)
-                               ipconfigerr.StartInfo = ipconfigStartInfo ' sets the StartInfo 
+                               ipconfigProcess.StartInfo = ipconfigStartInfo ' sets the StartInfo 
                                ' Start does not wait for ipconfig to exit; the sleep below is the
                                ' only pause between runs.
-                               ipconfigerr.Start() ' and starts it 
+                               ipconfigProcess.Start() ' and starts it 
                                Dim getmac() As String = myClasses.GetWifiMac
 
                                Threading.Thread.Sleep(1500)
@@ -84,7 +84,7 @@ Class sqlite
     ''' default.
     ''' </summary>
     Public Function CreateConnection(Optional ByVal dbName As String = "renmeLiaSysdba", Optional ByVal mergeDBName As String = Nothing) As SQLiteConnection
-        Dim sqlite_conn As New SQLiteConnection("Data Source=" + localAppData.ToString() + "\" + myClasses.folPath.ToString + "\" + dbName + ".sjdb;Version=3;New=True;Compress=True;")
+        Dim sqlite_conn As New SQLiteConnection("Data Source=" + localAppData + "\" + myClasses.folPath + "\" + dbName + ".sjdb;Version=3;New=True;Compress=True;")
         ' The password must be set while the connection is still closed, before Open.
         sqlite_conn.SetPassword("DB_PASSWORD_PLACEHOLDER")
         ' On failure the error is only logged, and the connection is returned anyway, possibly not
@@ -96,7 +96,7 @@ Class sqlite
                 ' Tables in the attached file are then reached through the alias TEST, as in
                 ' TEST.tableName.
                 sqlite_cmd.CommandText = "ATTACH DATABASE @dbPath as 'TEST'"
-                sqlite_cmd.Parameters.AddWithValue("@dbPath", localAppData + "\" + myClasses.folPath.ToString + "\" + mergeDBName + ".sjdb")
+                sqlite_cmd.Parameters.AddWithValue("@dbPath", localAppData + "\" + myClasses.folPath + "\" + mergeDBName + ".sjdb")
                 sqlite_cmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
@@ -242,8 +242,7 @@ Class sqlite
                     sqlite_conn = CreateConnection(dbName)
                 End If
             End If
-            Dim sqlite_cmd As SQLiteCommand = New SQLiteCommand()
-            sqlite_cmd = sqlite_conn.CreateCommand()
+            Dim sqlite_cmd As SQLiteCommand = sqlite_conn.CreateCommand()
             sqlite_cmd.CommandText = queryString
             rowsAffected = sqlite_cmd.ExecuteNonQuery()
             sqlite_cmd.Dispose()

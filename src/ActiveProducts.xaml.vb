@@ -142,11 +142,11 @@ Partial Public Class ActiveProducts
             img.Width = 16
             img.Margin = New Thickness(1, 0, 1, 0)
 
-            Dim label As New TextBlock With {.Padding = New Thickness(1), .FontSize = 14}
-            label.Text = tbText
+            Dim tb As New TextBlock With {.Padding = New Thickness(1), .FontSize = 14}
+            tb.Text = tbText
 
             item.Children.Add(img)
-            item.Children.Add(label)
+            item.Children.Add(tb)
             If buttonData IsNot Nothing Then
                 item.Children.Add(buttonData)
             End If
